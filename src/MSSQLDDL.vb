@@ -80,8 +80,8 @@ Public Class MSSQLDDL
             Case AlterColType.Drop : AlterSql = " Drop Column " & parRow.Item("ColName")
         End Select
 
-        ' The table name comes from the row's TableName column and is written without brackets.
-        AlterColSqlTxt = " ALTER TABLE " & parRow.Item("TableName") & AlterSql & parExecFlag
+        ' The table name is written without brackets.
+        AlterColSqlTxt = " ALTER TABLE " & parTableName & AlterSql & parExecFlag
 
         'ALTER TABLE Area ADD
         '    AreaName Varchar(20),

@@ -350,7 +350,7 @@ Public Class MSSQLDML
 
                 IsNoLoop = True
                 For i As Integer = 0 To UBound(parConvertColToRowData)
-                    If parConvertColToRowData(i).Contains(TRow("ColName")) Then
+                    If parConvertColToRowData(i).Contains(CStr(TRow("ColName"))) Then
                         IsNoLoop = False
                         Exit For
                     End If
@@ -437,7 +437,7 @@ Public Class MSSQLDML
 
                 IsNoLoop = True
                 For i As Integer = 0 To UBound(parConvertColToRowData)
-                    If parConvertColToRowData(i).Contains(TRow("ColName")) Then
+                    If parConvertColToRowData(i).Contains(CStr(TRow("ColName"))) Then
                         IsNoLoop = False
                         Exit For
                     End If
@@ -737,7 +737,7 @@ Public Class MSSQLDML
         Dim SqlBulidStr As New System.Text.StringBuilder
         With SqlBulidStr
             .Append(" USE " & parDBName & "; " & vbCrLf)
-            .Append("--必須先將復原模式改為「簡單」才能清除，完成之後再將模式改回「完整」。")
+            .Append("--必須先將復原模式改為「簡單」才能清除，完成之後再將模式改回「完整」。" & vbCrLf)
             .Append(" ALTER DATABASE " & parDBName & " SET RECOVERY SIMPLE with no_wait ; " & vbCrLf)
             .Append(" dbcc shrinkdatabase(" & parDBName & ") ;" + vbCrLf)
             .Append(" ALTER DATABASE " & parDBName & " SET RECOVERY FULL with no_wait ;" + vbCrLf)

@@ -293,7 +293,7 @@ Public Class MSSQLFun
         Return GetDBTable(GetObjectContentSQL(parObjectType, Nothing), Nothing, parSqlCn)
     End Function
 
-    Public Shared Sub AddTableColumn(ByVal parTableName As String, ByVal parColName As String, ByVal parColDataType As MSSQLDataType, Optional ByVal parDataLength As Integer = 0, Optional ByVal parSqlCn As SqlConnection = Nothing)
+    Public Shared Sub AddTableColumn(ByVal parTableName As String, ByVal parColName As String, ByVal parColDataType As System.Data.SqlDbType, Optional ByVal parDataLength As Integer = 0, Optional ByVal parSqlCn As SqlConnection = Nothing)
         Dim strLen As String, strSQL As String
         ' The type is written as the enum member name, directly after the bracketed column name,
         ' followed by "(50)" when a length of 50 is given.
@@ -301,24 +301,24 @@ Public Class MSSQLFun
         ' A length of zero or below adds no suffix.
         strLen = CStr(IIf(parDataLength > 0, "(" & parDataLength & ")", ""))
         Try
-            GetDBExec(strSQL & strLen)
+            GetDBExec(strSQL & strLen, Nothing, parSqlCn)
         Catch sqlEx As SqlException
             ' On SQL error 1001 the statement is sent again without the length suffix; every other
             ' SQL error is rethrown.
-            If sqlEx.Number = 1001 Then GetDBExec(strSQL) Else Throw sqlEx
+            If sqlEx.Number = 1001 Then GetDBExec(strSQL, Nothing, parSqlCn) Else Throw sqlEx
         Catch ex As Exception
             Throw ex
         End Try
     End Sub
 
-    Public Shared Sub AlterTableColumn(ByVal parTableName As String, ByVal parColName As String, ByVal parColDataType As MSSQLDataType, Optional ByVal parDataLength As Integer = 0, Optional ByVal parSqlCn As SqlConnection = Nothing)
+    Public Shared Sub AlterTableColumn(ByVal parTableName As String, ByVal parColName As String, ByVal parColDataType As System.Data.SqlDbType, Optional ByVal parDataLength As Integer = 0, Optional ByVal parSqlCn As SqlConnection = Nothing)
         Dim strLen As String, strSQL As String
         strSQL = " Alter Table [" & Replace(parTableName, "]", "]]") & "] Alter Column [" & Replace(parColName, "]", "]]") & "]" & parColDataType.ToString()
         strLen = CStr(IIf(parDataLength > 0, "(" & parDataLength & ")", ""))
         Try
-            GetDBExec(strSQL & strLen)
+            GetDBExec(strSQL & strLen, Nothing, parSqlCn)
         Catch sqlEx As SqlException
-            If sqlEx.Number = 1001 Then GetDBExec(strSQL) Else Throw sqlEx
+            If sqlEx.Number = 1001 Then GetDBExec(strSQL, Nothing, parSqlCn) Else Throw sqlEx
         Catch ex As Exception
             Throw ex
         End Try
@@ -406,6 +406,9 @@ Public Class MSSQLFun
     End Sub
 
     Public Shared Sub ReBuildIndexFragmentation()
-        GetDBExec(MSSQLDML.GetIndexFragmentationSql())
+        ' Each row holds one ALTER INDEX statement, REBUILD or REORGANIZE, which is run in turn.
+        For Each dr As DataRow In GetDBTable(MSSQLDML.GetIndexFragmentationSql()).Rows
+            GetDBExec(dr(0))
+        Next
     End Sub
 End Class

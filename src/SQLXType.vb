@@ -43,7 +43,7 @@ Public Class SQLXType
     End Property
     Public Shared ReadOnly Property Assembly_Table_Valued_Function() As String
         Get
-            Return "IF"
+            Return "FT"
         End Get
     End Property
     Public Shared ReadOnly Property Internal_Table() As String
