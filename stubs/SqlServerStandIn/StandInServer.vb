@@ -15,6 +15,7 @@ Public Class StandInServer
     Public ReadOnly Property RecoveryModels As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Friend ReadOnly Rebuilt As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
     Private listener As TcpListener
+    Friend ReadOnly Clients As New List(Of TcpClient)
 
     ''' <param name="port">0 takes a free port, which Port then tells.</param>
     Public Sub New(Optional port As Integer = 14330, Optional dataFolder As String = Nothing, Optional version As String = "10.50.1600.1", Optional fragmentation As Double = 0)
@@ -34,6 +35,9 @@ Public Class StandInServer
                 Try
                     Do
                         Dim client As TcpClient = listener.AcceptTcpClient()
+                        SyncLock Clients
+                            Clients.Add(client)
+                        End SyncLock
                         Dim session As New Threading.Thread(Sub() Call New TdsSession(Me, client).Run()) With {.IsBackground = True}
                         session.Start()
                     Loop
@@ -44,8 +48,13 @@ Public Class StandInServer
         accept.Start()
     End Sub
 
+    ''' <summary>Stops listening and ends every session.</summary>
     Public Sub [Stop]()
         listener?.Stop()
+        SyncLock Clients
+            Clients.ForEach(Sub(c) c.Close())
+            Clients.Clear()
+        End SyncLock
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -1,5 +1,5 @@
 ' A stand-in for Microsoft SQL Server, not the real server: the old catalog views (sysobjects,
-' syscolumns, …) and the sys views the library reads, built from the SQLite schema of a database
+' syscolumns, …) and the sys and INFORMATION_SCHEMA views the library reads, built from the SQLite schema of a database
 ' for each statement that reads them, and the catalog functions (OBJECT_ID, OBJECTPROPERTY,
 ' COLUMNPROPERTY) and the others the library calls (SERVERPROPERTY, QUOTENAME, DB_ID).
 
@@ -7,7 +7,8 @@ Partial Friend Class TSqlEngine
 
     Private Shared ReadOnly CatalogViews As New HashSet(Of String)(
         {"sysobjects", "syscolumns", "systypes", "syscomments", "sysindexes", "sysindexkeys", "sysproperties",
-         "sys.servers", "sys.indexes", "sys.tables", "sys.schemas", "sys.partitions", "sys.dm_db_index_physical_stats", "sys.extended_properties"})
+         "sys.servers", "sys.indexes", "sys.tables", "sys.schemas", "sys.partitions", "sys.dm_db_index_physical_stats", "sys.extended_properties",
+         "information_schema.columns", "information_schema.table_constraints", "information_schema.key_column_usage"})
 
     ''' <summary>Name, xusertype, length, precision and scale ("-" for NULL) as SQL Server reports them.</summary>
     Private Shared ReadOnly TypeRows As String() = {
@@ -22,7 +23,7 @@ Partial Friend Class TSqlEngine
     End Class
 
     Private Class CatColumn
-        Public ObjId As Long, Name As String, ColId As Integer, XUserType As Object, Length As Object, Prec As Object, Scale As Object
+        Public ObjId As Long, Name As String, ColId As Integer, Type As String, XUserType As Object, Length As Object, Prec As Object, Scale As Object
         Public Nullable As Integer, Identity As Integer, DefaultId As Long
     End Class
 
@@ -69,7 +70,7 @@ Partial Friend Class TSqlEngine
             c.Objects.Add(New CatObject With {.Id = id, .Name = table, .XType = If(CStr(m(0)) = "view", "V", "U"), .Text = textOf(table)})
             For Each col In Run("SELECT cid, name, type, ""notnull"", dflt_value FROM pragma_table_xinfo($p0, $p1)", table, sch).Rows
                 Dim ti = TypeInfo(CStr(col(2)))
-                Dim cc As New CatColumn With {.ObjId = id, .Name = CStr(col(1)), .ColId = CInt(col(0)) + 1, .XUserType = ti.XType, .Length = ti.Length,
+                Dim cc As New CatColumn With {.ObjId = id, .Name = CStr(col(1)), .ColId = CInt(col(0)) + 1, .Type = ti.Name, .XUserType = ti.XType, .Length = ti.Length,
                                               .Prec = ti.Prec, .Scale = ti.Scale, .Identity = If(ti.Identity, 1, 0), .Nullable = If(ti.Identity OrElse CLng(col(3)) = 1, 0, 1)}
                 If Not IsDBNull(col(4)) Then
                     Dim d As New CatObject With {.Name = "DF_" & table & "_" & cc.Name, .XType = "D", .Parent = id, .Text = "(" & CStr(col(4)) & ")"}
@@ -139,6 +140,17 @@ Partial Friend Class TSqlEngine
                 SyncLock server
                     rows = {New Object() {0, Environment.MachineName}}.Concat(server.LinkedServers.Keys.Select(Function(k, n) New Object() {n + 1, k})).ToList()
                 End SyncLock
+            Case "information_schema.columns"
+                cols = "TABLE_SCHEMA, TABLE_NAME COLLATE NOCASE, COLUMN_NAME COLLATE NOCASE, ORDINAL_POSITION, DATA_TYPE, CHARACTER_MAXIMUM_LENGTH"
+                rows = c.Columns.Select(Function(x) New Object() {"dbo", c.Objects.First(Function(o) o.Id = x.ObjId).Name, x.Name, x.ColId, x.Type,
+                                        If(Regex.IsMatch(x.Type & "", "char|binary|text|image"), x.Prec, Nothing)})
+            Case "information_schema.table_constraints"
+                cols = "CONSTRAINT_NAME COLLATE NOCASE, TABLE_NAME COLLATE NOCASE, CONSTRAINT_TYPE"
+                rows = c.Objects.Where(Function(o) o.XType = "PK").Select(Function(o) New Object() {o.Name, c.Objects.First(Function(x) x.Id = o.Parent).Name, "PRIMARY KEY"})
+            Case "information_schema.key_column_usage"
+                cols = "CONSTRAINT_NAME COLLATE NOCASE, TABLE_NAME COLLATE NOCASE, COLUMN_NAME COLLATE NOCASE"
+                rows = ix.Where(Function(x) x.IndId = 1).SelectMany(Function(x) x.ColIds.Select(
+                    Function(colid) New Object() {x.Name, c.Objects.First(Function(o) o.Id = x.ObjId).Name, c.Columns.First(Function(y) y.ObjId = x.ObjId AndAlso y.ColId = colid).Name}))
             Case "sysproperties"
                 ' Nothing here sets a description.
                 cols = "id, smallid, name, value"
@@ -157,7 +169,7 @@ Partial Friend Class TSqlEngine
     End Sub
 
     ''' <summary>The SQL Server type of a column's declared SQLite type, with its length, precision and scale.</summary>
-    Private Shared Function TypeInfo(declared As String) As (XType As Object, Length As Object, Prec As Object, Scale As Object, Identity As Boolean)
+    Private Shared Function TypeInfo(declared As String) As (Name As String, XType As Object, Length As Object, Prec As Object, Scale As Object, Identity As Boolean)
         Dim d As String = declared.ToLowerInvariant().Trim()
         Dim identity As Boolean = d.StartsWith("identity ")
         If identity Then d = d.Substring(9)
@@ -166,19 +178,19 @@ Partial Friend Class TSqlEngine
         Dim name As String = m.Groups(1).Value
         name = If(name = "num", "numeric", If(name = "", "sql_variant", If(name = "integer", "int", name)))
         Dim row As String() = TypeRows.Select(Function(r) r.Split(" "c)).FirstOrDefault(Function(r) r(0) = name)
-        If row Is Nothing Then Return (Nothing, Nothing, Nothing, Nothing, identity)
+        If row Is Nothing Then Return (name, Nothing, Nothing, Nothing, Nothing, identity)
         Dim xtype As Long = CLng(row(1))
-        Dim n As Long = If(m.Groups(2).Success, CLng(m.Groups(2).Value), If(row.Length = 2 AndAlso xtype >= 160, 1, 18))
+        Dim n As Long = If(m.Groups(2).Success, CLng(m.Groups(2).Value), If(name = "decimal" OrElse name = "numeric", 18, 1))
         Select Case name
             Case "decimal", "numeric"
-                Return (xtype, If(n <= 9, 5L, If(n <= 19, 9L, If(n <= 28, 13L, 17L))), n, If(m.Groups(3).Success, CLng(m.Groups(3).Value), 0L), identity)
+                Return (name, xtype, If(n <= 9, 5L, If(n <= 19, 9L, If(n <= 28, 13L, 17L))), n, If(m.Groups(3).Success, CLng(m.Groups(3).Value), 0L), identity)
             Case "nchar", "nvarchar"
-                Return (xtype, If(n < 0, -1, 2 * n), n, Nothing, identity)
+                Return (name, xtype, If(n < 0, -1, 2 * n), n, Nothing, identity)
             Case "char", "varchar", "binary", "varbinary"
-                Return (xtype, n, n, Nothing, identity)
+                Return (name, xtype, n, n, Nothing, identity)
             Case Else
                 Dim f = Function(s As String) If(s = "-", Nothing, CObj(CLng(s)))
-                Return (xtype, f(row(2)), f(row(3)), f(row(4)), identity)
+                Return (name, xtype, f(row(2)), f(row(3)), f(row(4)), identity)
         End Select
     End Function
 

@@ -308,8 +308,8 @@ Partial Friend Class TSqlEngine
     ''' <summary>
     ''' Writes t(a … b-1) as SQLite: [names] quoted, dbo. dropped, catalog views read from tables
     ''' built for the statement, other databases attached, N'…' as '…', + as ||, IsNull as
-    ''' ifnull, [Alias]= expr as expr AS "Alias", Top 100 Percent dropped, (MAX) dropped, and a
-    ''' quoted number beside a comparison written as a number, as T-SQL converts it.
+    ''' ifnull, CONVERT as CAST, [Alias]= expr as expr AS "Alias", Top 100 Percent dropped, (MAX)
+    ''' dropped, and a quoted number beside a comparison written as a number, as T-SQL converts it.
     ''' </summary>
     Private Function Tr(t As List(Of Tok), a As Integer, b As Integer) As String
         Dim sb As New StringBuilder
@@ -318,7 +318,8 @@ Partial Friend Class TSqlEngine
             Dim k As Tok = t(i)
             Select Case k.Kind
                 Case TK.Str
-                    Dim besideComparison As Boolean = (i > a AndAlso Comparisons.Contains(t(i - 1).Text)) OrElse (i + 1 < b AndAlso Comparisons.Contains(t(i + 1).Text))
+                    Dim besideComparison As Boolean = (i > a AndAlso t(i - 1).Kind = TK.Sym AndAlso Comparisons.Contains(t(i - 1).Text)) OrElse
+                                                      (i + 1 < b AndAlso t(i + 1).Kind = TK.Sym AndAlso Comparisons.Contains(t(i + 1).Text))
                     sb.Append(If(besideComparison AndAlso Regex.IsMatch(k.Text, "^-?\d+$"), k.Text, "'" & k.Text.Replace("'", "''") & "'"))
                 Case TK.Var
                     sb.Append(VarName(k.Text))
@@ -338,6 +339,11 @@ Partial Friend Class TSqlEngine
                         Continue While
                     ElseIf k.IsW("ISNULL") AndAlso i + 1 < b AndAlso t(i + 1).IsS("(") Then
                         sb.Append("ifnull")
+                    ElseIf k.IsW("CONVERT") AndAlso i + 1 < b AndAlso t(i + 1).IsS("(") Then
+                        ' CONVERT(type, expr [, style]) is CAST(expr AS type).
+                        Dim args As List(Of (Integer, Integer)) = SplitCommas(t, i + 2, Match(t, i + 1))
+                        sb.Append("CAST(" & Tr(t, args(1).Item1, args(1).Item2) & " AS " & t(args(0).Item1).Text & ")")
+                        i = Match(t, i + 1)
                     Else
                         sb.Append(TrName(t, i)).Append(" ")
                         Continue While
@@ -408,10 +414,11 @@ Partial Friend Class TSqlEngine
         Dim name As String = p.Last()
         Dim schema As String = If(p.Count >= 2, p(p.Count - 2).ToLowerInvariant(), "")
         Dim db As String = If(p.Count >= 3 AndAlso p(p.Count - 3) <> "", p(p.Count - 3), Database)
-        If p.Count = 2 AndAlso schema <> "dbo" AndAlso schema <> "sys" Then Return Q(p(0)) & "." & Q(name)
+        Dim system As Boolean = schema = "sys" OrElse schema = "information_schema"
+        If p.Count = 2 AndAlso schema <> "dbo" AndAlso Not system Then Return Q(p(0)) & "." & Q(name)
         Dim other As Boolean = Not db.Equals(Database, StringComparison.OrdinalIgnoreCase)
         If other Then Attach(db)
-        Dim view As String = If(schema = "sys", "sys.", "") & name.ToLowerInvariant()
+        Dim view As String = If(system, schema & ".", "") & name.ToLowerInvariant()
         If CatalogViews.Contains(view) Then
             needs.Add((db, view))
             If i < t.Count AndAlso t(i).IsS("(") Then i = Match(t, i) + 1

@@ -26,22 +26,29 @@ Friend Class TdsSession
                 If msg Is Nothing Then Exit Do
                 ' Status 0x08 or 0x10 asks for the connection to be reset, as the pool does.
                 If (status And &H18) <> 0 AndAlso engine IsNot Nothing Then engine.Open(loginDb)
-                Select Case type
-                    Case &H12 : SendPreLogin()
-                    Case &H10 : Login(msg)
-                    Case 1
-                        Dim skip As Integer = BitConverter.ToInt32(msg, 0)
-                        RunBatch(Encoding.Unicode.GetString(msg, skip, msg.Length - skip), Nothing, False)
-                    Case 3 : RunRpc(msg)
-                    Case 6 : Send(Done(&HFD, &H20, -1))
-                    Case Else : Send(ErrorDone(New TSqlError(50000, "The stand-in does not take TDS messages of type " & type & ".")))
-                End Select
+                Try
+                    Select Case type
+                        Case &H12 : SendPreLogin()
+                        Case &H10 : Login(msg)
+                        Case 1
+                            Dim skip As Integer = BitConverter.ToInt32(msg, 0)
+                            RunBatch(Encoding.Unicode.GetString(msg, skip, msg.Length - skip), Nothing, False)
+                        Case 3 : RunRpc(msg)
+                        Case 6 : Send(Done(&HFD, &H20, -1))
+                        Case Else : Throw New TSqlError(50000, "The stand-in does not take TDS messages of type " & type & ".")
+                    End Select
+                Catch ex As TSqlError
+                    Send(ErrorDone(ex))
+                End Try
             Loop
-        Catch ex As IOException
-        Catch ex As SocketException
+        Catch ex As Exception
+            ' The client went away, or the server stopped: the session ends.
         Finally
             engine?.Dispose()
             client.Close()
+            SyncLock server.Clients
+                server.Clients.Remove(client)
+            End SyncLock
         End Try
     End Sub
 
@@ -98,13 +105,8 @@ Friend Class TdsSession
         packetSize = Math.Max(512, Math.Min(32767, BitConverter.ToInt32(msg, 8)))
         Dim dbOffset As Integer = BitConverter.ToUInt16(msg, 68), dbLength As Integer = BitConverter.ToUInt16(msg, 70)
         If dbLength > 0 Then loginDb = Encoding.Unicode.GetString(msg, dbOffset, dbLength * 2)
+        engine = New TSqlEngine(server, loginDb)
         Dim w As New TokenWriter
-        Try
-            engine = New TSqlEngine(server, loginDb)
-        Catch ex As TSqlError
-            Send(ErrorDone(ex))
-            Return
-        End Try
         w.EnvChange(1, loginDb, "master")
         w.Put8(&HE3) : w.Put16(8) : w.Put8(7) : w.Put8(5) : w.PutBytes(Collation) : w.Put8(0)
         w.EnvChange(4, packetSize.ToString(), "4096")
@@ -266,7 +268,8 @@ Friend Class TdsSession
         Public Sub Rows(rs As ResultSet)
             Dim kinds(rs.Names.Count - 1) As Integer
             For c As Integer = 0 To kinds.Length - 1
-                Dim vals = rs.Rows.Select(Function(r) r(c)).Where(Function(v) Not IsDBNull(v) AndAlso v IsNot Nothing).ToList()
+                Dim col As Integer = c
+                Dim vals = rs.Rows.Select(Function(r) r(col)).Where(Function(v) Not IsDBNull(v) AndAlso v IsNot Nothing).ToList()
                 If vals.Count = 0 OrElse vals.Any(Function(v) TypeOf v Is String) Then
                     kinds(c) = 0
                 ElseIf vals.Any(Function(v) TypeOf v Is Byte()) Then

@@ -62,7 +62,7 @@ Public Class CatalogTests
     End Sub
 
     <Fact>
-    Public Sub TableColsDT_ReportsKeyIdentityTypesAndLengths()
+    Public Sub ColumnMetadata_ReportsKeyIdentityTypesAndLengths()
         MakeShop("Cols")
         Dim dt As DataTable = MSSQLFun.GetAllTableColsDT("Shop")
         Assert.Equal({"Id", "Code", "Name", "Price"}, StandIn.Col(dt, "ColName"))
@@ -72,6 +72,10 @@ Public Class CatalogTests
         Assert.Equal({"1", "0", "0", "0"}, StandIn.Col(dt, "IsIdentityFlag"))
         Assert.Equal({"0", "0", "1", "1"}, StandIn.Col(dt, "IsNullFlag"))
         Assert.Equal({"V", "", "", ""}, StandIn.Col(dt, "RptIsIdentityFlag"))
+        dt = DBSQLTool.GetDBTable(MSSQLFun.GetTableSql("Shop"))
+        Assert.Equal({"Id", "Code", "Name", "Price"}, StandIn.Col(dt, "ColName"))
+        Assert.Equal({"0", "1", "0", "0"}, StandIn.Col(dt, "PKFlag"))
+        Assert.Equal({"", "10", "40", ""}, StandIn.Col(dt, "DataLength"))
         ' The identity column numbered the rows.
         Assert.Equal({"1", "2"}, StandIn.Col(DBSQLTool.GetDBTable("SELECT Id FROM Shop ORDER BY Code"), "Id"))
     End Sub

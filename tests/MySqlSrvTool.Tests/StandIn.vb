@@ -43,6 +43,7 @@ Public Class StandIn
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Server.Stop()
+        SqlConnection.ClearAllPools()
     End Sub
 
 End Class
