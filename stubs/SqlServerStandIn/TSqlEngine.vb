@@ -307,9 +307,10 @@ Partial Friend Class TSqlEngine
 
     ''' <summary>
     ''' Writes t(a … b-1) as SQLite: [names] quoted, dbo. dropped, catalog views read from tables
-    ''' built for the statement, other databases attached, N'…' as '…', + as ||, IsNull as
-    ''' ifnull, CONVERT as CAST, [Alias]= expr as expr AS "Alias", Top 100 Percent dropped, (MAX)
-    ''' dropped, and a quoted number beside a comparison written as a number, as T-SQL converts it.
+    ''' built for the statement, other databases attached, N'…' as '…', IsNull as ifnull, CONVERT as
+    ''' CAST, + as || where it joins text, [Alias]= expr as expr AS "Alias", Top 100 Percent
+    ''' dropped, (MAX) dropped, and a quoted number beside a comparison written as a number, as
+    ''' T-SQL converts it.
     ''' </summary>
     Private Function Tr(t As List(Of Tok), a As Integer, b As Integer) As String
         Dim sb As New StringBuilder
@@ -327,7 +328,7 @@ Partial Friend Class TSqlEngine
                     sb.Append(k.Text)
                 Case TK.Sym
                     If k.Text = "+" Then
-                        sb.Append("||")
+                        sb.Append(If(JoinsText(t, i, a, b), "||", "+"))
                     ElseIf k.Text = "(" AndAlso i + 2 < b AndAlso t(i + 1).IsW("MAX") AndAlso t(i + 2).IsS(")") Then
                         i += 2
                     Else
@@ -353,6 +354,31 @@ Partial Friend Class TSqlEngine
             i += 1
         End While
         Return sb.ToString()
+    End Function
+
+    ''' <summary>
+    ''' Whether the + at i joins text rather than adding numbers: it does when a quoted string, or a
+    ''' variable that holds text, stands in the same run of operands, outside brackets and CASE … END.
+    ''' </summary>
+    Private Function JoinsText(t As List(Of Tok), i As Integer, a As Integer, b As Integer) As Boolean
+        Dim ends As String() = {",", ";", "=", "<>", "!=", "<", ">", "<=", ">="}
+        Dim stops As String() = {"AND", "OR", "NOT", "WHEN", "THEN", "ELSE", "FROM", "WHERE", "AS", "SELECT", "ON", "IS", "IN", "LIKE", "BETWEEN", "BY", "SET", "VALUES"}
+        For Each dir As Integer In {-1, 1}
+            Dim depth As Integer = 0
+            Dim j As Integer = i + dir
+            While j >= a AndAlso j < b
+                Dim k As Tok = t(j)
+                If k.IsS("(") OrElse k.IsW("CASE") Then depth += dir
+                If k.IsS(")") OrElse k.IsW("END") Then depth -= dir
+                If depth < 0 Then Exit While
+                If depth = 0 Then
+                    If k.Kind = TK.Str OrElse (k.Kind = TK.Var AndAlso TypeOf vars.GetValueOrDefault(k.Text.Substring(1).ToLowerInvariant()) Is String) Then Return True
+                    If (k.Kind = TK.Sym AndAlso ends.Contains(k.Text)) OrElse stops.Contains(k.U()) Then Exit While
+                End If
+                j += dir
+            End While
+        Next
+        Return False
     End Function
 
     Private Function VarName(name As String) As String

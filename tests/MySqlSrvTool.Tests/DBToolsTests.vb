@@ -15,7 +15,7 @@ Public Class DBToolsTests
         si.Use("Tools", "CREATE TABLE T (Name nvarchar(10), Qty int)")
         Dim params As New DBBaseTool.ParameterCollection From {New SqlParameter("@Name", "a'b"), New SqlParameter("@Qty", 5)}
         Assert.Equal(1, DBSQLTool.GetDBExec("INSERT INTO T (Name, Qty) VALUES (@Name, @Qty)", params))
-        Assert.Equal(1, DBSQLTool.GetDBExec("INSERT INTO T (Name, Qty) VALUES (@Name, @Qty * 2)", params))
+        Assert.Equal(1, DBSQLTool.GetDBExec("INSERT INTO T (Name, Qty) VALUES (@Name, @Qty + 5)", params))
         Assert.Equal("a'b", DBSQLTool.GetDBVal("SELECT Name FROM T WHERE Qty = 5"))
         Assert.Equal("", DBSQLTool.GetDBVal("SELECT Name FROM T WHERE Qty = 7"))
         Using cn As New SqlConnection(si.ConnStr("Tools"))
