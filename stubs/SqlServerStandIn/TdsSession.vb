@@ -34,11 +34,18 @@ Friend Class TdsSession
                             Dim skip As Integer = BitConverter.ToInt32(msg, 0)
                             RunBatch(Encoding.Unicode.GetString(msg, skip, msg.Length - skip), Nothing, False)
                         Case 3 : RunRpc(msg)
-                        Case 6 : Send(Done(&HFD, &H20, -1))
+                        Case 6
+                            ' Attention: the request it cancels has already been answered.
+                            Dim w As New TokenWriter
+                            w.Done(&HFD, &H20, -1)
+                            Send(w.ToArray())
                         Case Else : Throw New TSqlError(50000, "The stand-in does not take TDS messages of type " & type & ".")
                     End Select
                 Catch ex As TSqlError
-                    Send(ErrorDone(ex))
+                    Dim w As New TokenWriter
+                    w.ErrorToken(ex)
+                    w.Done(&HFD, 2, -1)
+                    Send(w.ToArray())
                 End Try
             Loop
         Catch ex As Exception
@@ -132,8 +139,7 @@ Friend Class TdsSession
             values.Add(New KeyValuePair(Of String, Object)(pname.TrimStart("@"c), ReadValue(r)))
         End While
         If Not proc.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) OrElse values.Count = 0 Then
-            Send(ErrorDone(New TSqlError(2812, "Could not find stored procedure '" & proc & "'.")))
-            Return
+            Throw New TSqlError(2812, "Could not find stored procedure '" & proc & "'.")
         End If
         Dim params As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
         For Each kv In values.Skip(2)
@@ -204,19 +210,6 @@ Friend Class TdsSession
         w.Done(If(rpc, &HFE, &HFD), If(failure Is Nothing, 0, 2), -1)
         Send(w.ToArray())
     End Sub
-
-    Private Shared Function Done(token As Byte, status As Integer, count As Long) As Byte()
-        Dim w As New TokenWriter
-        w.Done(token, status, count)
-        Return w.ToArray()
-    End Function
-
-    Private Shared Function ErrorDone(e As TSqlError) As Byte()
-        Dim w As New TokenWriter
-        w.ErrorToken(e)
-        w.Done(&HFD, 2, -1)
-        Return w.ToArray()
-    End Function
 
     ''' <summary>Writes TDS tokens, little-endian.</summary>
     Private Class TokenWriter
