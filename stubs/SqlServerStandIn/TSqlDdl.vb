@@ -192,7 +192,7 @@ Partial Friend Class TSqlEngine
                 End SyncLock
             Case "DATABASE"
                 ' ALTER DATABASE db SET RECOVERY SIMPLE | FULL [WITH NO_WAIT]: kept as the database's recovery model.
-                If Not DbExists(t(2).Text) Then Throw New TSqlError(911, "Database '" & t(2).Text & "' does not exist. Make sure that the name is entered correctly.")
+                RequireDb(t(2).Text)
                 Dim k As Integer = t.FindIndex(Function(x) x.IsW("RECOVERY"))
                 If k > 0 Then
                     SyncLock server

@@ -85,9 +85,10 @@ Partial Friend Class TSqlEngine
         Return If(found, IO.Path.Combine(server.DataFolder, db & ".db"))
     End Function
 
-    Private Function DbExists(db As String) As Boolean
-        Return IO.File.Exists(DbFile(db))
-    End Function
+    ''' <summary>Raises error 911 when db has no file.</summary>
+    Private Sub RequireDb(db As String)
+        If Not IO.File.Exists(DbFile(db)) Then Throw New TSqlError(911, "Database '" & db & "' does not exist. Make sure that the name is entered correctly.")
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         cn?.Dispose()
@@ -456,7 +457,7 @@ Partial Friend Class TSqlEngine
 
     Private Sub Attach(db As String)
         If attached.Contains(db) Then Return
-        If Not DbExists(db) Then Throw New TSqlError(911, "Database '" & db & "' does not exist. Make sure that the name is entered correctly.")
+        RequireDb(db)
         Run("ATTACH DATABASE $p0 AS " & Q(db), DbFile(db))
         attached.Add(db)
     End Sub
@@ -554,8 +555,7 @@ Partial Friend Class TSqlEngine
             Case "SET"
                 ' SET @v = expr; a SET of a session option is taken and does nothing here.
                 If t.Count > 3 AndAlso t(1).Kind = TK.Var AndAlso t(2).IsS("=") Then
-                    VarName(t(1).Text)
-                    vars(t(1).Text.Substring(1).ToLowerInvariant()) = Scalar("SELECT " & Tr(t, 3, t.Count))
+                    vars(VarName(t(1).Text).Substring(1)) = Scalar("SELECT " & Tr(t, 3, t.Count))
                 End If
             Case "SELECT" : DoSelect(t)
             Case "INSERT", "UPDATE", "DELETE" : Results.Add(Run(Tr(t, 0, t.Count)))
@@ -565,7 +565,7 @@ Partial Friend Class TSqlEngine
             Case "EXEC", "EXECUTE" : DoExec(t, 1)
             Case "USE"
                 Dim db As String = t(1).Text
-                If Not DbExists(db) Then Throw New TSqlError(911, "Database '" & db & "' does not exist. Make sure that the name is entered correctly.")
+                RequireDb(db)
                 Open(db)
             Case "BACKUP", "PRINT"
                 ' SQLite keeps no transaction log, so there is nothing to back up or truncate.

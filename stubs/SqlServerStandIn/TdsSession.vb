@@ -101,12 +101,16 @@ Friend Class TdsSession
 
     Private Sub SendPreLogin()
         ' VERSION, ENCRYPTION (2: not supported), INSTOPT, THREADID (empty), MARS, terminator.
+        Dim options As Byte() = {0, 0, 26, 0, 6, 1, 0, 32, 0, 1, 2, 0, 33, 0, 1, 3, 0, 34, 0, 0, 4, 0, 34, 0, 1, &HFF}
+        Send(options.Concat(VersionBytes()).Concat(New Byte() {0, 0, 2, 0, 0}).ToArray())
+    End Sub
+
+    ''' <summary>Major, minor and build (two bytes) of the --version setting.</summary>
+    Private Function VersionBytes() As Byte()
         Dim v As String() = (server.Version & ".0.0.0").Split("."c)
         Dim build As Integer = CInt(Val(v(2)))
-        Dim data As Byte() = {0, 0, 26, 0, 6, 1, 0, 32, 0, 1, 2, 0, 33, 0, 1, 3, 0, 34, 0, 0, 4, 0, 34, 0, 1, &HFF,
-                              CByte(Val(v(0))), CByte(Val(v(1))), CByte(build >> 8), CByte(build And 255), 0, 0, 2, 0, 0}
-        Send(data)
-    End Sub
+        Return {CByte(Val(v(0))), CByte(Val(v(1))), CByte(build >> 8), CByte(build And 255)}
+    End Function
 
     Private Sub Login(msg As Byte())
         packetSize = Math.Max(512, Math.Min(32767, BitConverter.ToInt32(msg, 8)))
@@ -117,10 +121,9 @@ Friend Class TdsSession
         w.EnvChange(1, loginDb, "master")
         w.Put8(&HE3) : w.Put16(8) : w.Put8(7) : w.Put8(5) : w.PutBytes(Collation) : w.Put8(0)
         w.EnvChange(4, packetSize.ToString(), "4096")
-        Dim v As String() = (server.Version & ".0.0.0").Split("."c)
         Dim name As String = "Microsoft SQL Server"
         w.Put8(&HAD) : w.Put16(10 + name.Length * 2) : w.Put8(1) : w.PutBytes({&H74, 0, 0, 4}) : w.BVarChar(name)
-        w.PutBytes({CByte(Val(v(0))), CByte(Val(v(1))), CByte(CInt(Val(v(2))) >> 8), CByte(CInt(Val(v(2))) And 255)})
+        w.PutBytes(VersionBytes())
         w.Done(&HFD, 0, -1)
         Send(w.ToArray())
     End Sub
