@@ -11,12 +11,12 @@ Partial Friend Class TSqlEngine
          "information_schema.columns", "information_schema.table_constraints", "information_schema.key_column_usage"})
 
     ''' <summary>Name, xusertype, length, precision and scale ("-" for NULL) as SQL Server reports them.</summary>
-    Private Shared ReadOnly TypeRows As String() = {
+    Private Shared ReadOnly TypeRows As String()() = New String() {
         "int 56 4 10 0", "bigint 127 8 19 0", "smallint 52 2 5 0", "tinyint 48 1 3 0", "bit 104 1 1 0",
         "datetime 61 8 23 3", "smalldatetime 58 4 16 0", "date 40 3 10 0", "money 60 8 19 4", "smallmoney 122 4 10 4",
         "float 62 8 53 -", "real 59 4 24 -", "decimal 106", "numeric 108", "char 175", "varchar 167", "binary 173",
         "varbinary 165", "nchar 239", "nvarchar 231", "text 35 16 2147483647 -", "ntext 99 16 1073741823 -",
-        "image 34 16 2147483647 -", "uniqueidentifier 36 16 - -", "sql_variant 98 8016 - -", "xml 241 -1 - -", "timestamp 189 8 - -"}
+        "image 34 16 2147483647 -", "uniqueidentifier 36 16 - -", "sql_variant 98 8016 - -", "xml 241 -1 - -", "timestamp 189 8 - -"}.Select(Function(r) r.Split(" "c)).ToArray()
 
     Private Class CatObject
         Public Id As Long, Name As String, XType As String, Parent As Long, Text As String
@@ -110,7 +110,7 @@ Partial Friend Class TSqlEngine
                 rows = c.Columns.Select(Function(x) New Object() {x.ObjId, x.Name, x.ColId, x.ColId, x.XUserType, x.Length, x.Nullable, x.DefaultId})
             Case "systypes"
                 cols = "xusertype, name COLLATE NOCASE"
-                rows = TypeRows.Select(Function(r) r.Split(" "c)).Select(Function(r) New Object() {CLng(r(1)), r(0)})
+                rows = TypeRows.Select(Function(r) New Object() {CLng(r(1)), r(0)})
             Case "syscomments"
                 cols = "id, colid, text"
                 rows = c.Objects.Where(Function(o) o.Text IsNot Nothing).Select(Function(o) New Object() {o.Id, 1, o.Text})
@@ -177,7 +177,7 @@ Partial Friend Class TSqlEngine
         ' A table made by SELECT … INTO has the types SQLite gives: TEXT, INT, REAL, NUM or none.
         Dim name As String = m.Groups(1).Value
         name = If(name = "num", "numeric", If(name = "", "sql_variant", If(name = "integer", "int", name)))
-        Dim row As String() = TypeRows.Select(Function(r) r.Split(" "c)).FirstOrDefault(Function(r) r(0) = name)
+        Dim row As String() = TypeRows.FirstOrDefault(Function(r) r(0) = name)
         If row Is Nothing Then Return (name, Nothing, Nothing, Nothing, Nothing, identity)
         Dim xtype As Long = CLng(row(1))
         Dim n As Long = If(m.Groups(2).Success, CLng(m.Groups(2).Value), If(name = "decimal" OrElse name = "numeric", 18, 1))

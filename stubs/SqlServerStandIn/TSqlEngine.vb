@@ -362,7 +362,7 @@ Partial Friend Class TSqlEngine
     ''' variable that holds text, stands in the same run of operands, outside brackets and CASE … END.
     ''' </summary>
     Private Function JoinsText(t As List(Of Tok), i As Integer, a As Integer, b As Integer) As Boolean
-        Dim ends As String() = {",", ";", "=", "<>", "!=", "<", ">", "<=", ">="}
+        Dim ends As String() = Comparisons.Concat({",", ";"}).ToArray()
         Dim stops As String() = {"AND", "OR", "NOT", "WHEN", "THEN", "ELSE", "FROM", "WHERE", "AS", "SELECT", "ON", "IS", "IN", "LIKE", "BETWEEN", "BY", "SET", "VALUES"}
         For Each dir As Integer In {-1, 1}
             Dim depth As Integer = 0
