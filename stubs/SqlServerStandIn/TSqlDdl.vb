@@ -155,6 +155,8 @@ Partial Friend Class TSqlEngine
         Dim old As List(Of String) = TableColumns(table).Select(Function(c) c.Name).ToList()
         Dim kept As String = String.Join(", ", cols.Where(Function(c) old.Contains(c.Name, StringComparer.OrdinalIgnoreCase)).Select(Function(c) Q(c.Name)))
         Dim indexes As List(Of Object()) = Run("SELECT sql FROM sqlite_master WHERE type = 'index' AND tbl_name = $p0 AND sql IS NOT NULL", table).Rows
+        ' The views that read the table are left to find it under its name again, as in SQL Server.
+        Run("PRAGMA legacy_alter_table = ON")
         Run("BEGIN")
         Try
             Run("CREATE TABLE __standin_new (" & String.Join(", ", cols.Select(Function(c) c.Def)) & ")")

@@ -484,9 +484,9 @@ Partial Friend Class TSqlEngine
                 Using rd As SqliteDataReader = cmd.ExecuteReader()
                     Dim rs As New ResultSet
                     For c As Integer = 0 To rd.FieldCount - 1
-                        ' An expression with no alias has no name, as in SQL Server.
+                        ' An expression with no alias has no name, as in SQL Server; an alias keeps its name, whatever it holds.
                         Dim name As String = rd.GetName(c)
-                        rs.Names.Add(If(Regex.IsMatch(name, "^[\p{L}_#][\p{L}\p{N}_#$@]*$"), name, ""))
+                        rs.Names.Add(If(Regex.IsMatch(name, "^[\p{L}_#][\p{L}\p{N}_#$@]*$") OrElse sql.Contains("AS " & Q(name), StringComparison.OrdinalIgnoreCase), name, ""))
                     Next
                     While rd.Read()
                         Dim row(rd.FieldCount - 1) As Object
@@ -568,7 +568,8 @@ Partial Friend Class TSqlEngine
                 RequireDb(db)
                 Open(db)
             Case "BACKUP", "PRINT"
-                ' SQLite keeps no transaction log, so there is nothing to back up or truncate.
+                ' SQLite keeps no transaction log, so there is nothing to back up or truncate; the database must be there.
+                If s.Head = "BACKUP" Then RequireDb(t(2).Text)
             Case "DBCC"
                 ' SHRINKFILE and SHRINKDATABASE give back free space: VACUUM.
                 If t.Count > 3 AndAlso t(1).IsW("SHRINKDATABASE") AndAlso Not t(3).Text.Equals(Database, StringComparison.OrdinalIgnoreCase) Then

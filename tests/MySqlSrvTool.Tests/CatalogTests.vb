@@ -119,7 +119,7 @@ Public Class CatalogTests
     <Fact>
     Public Sub Columns_AddAlterDropOnThePassedConnection()
         si.Use("Default")
-        si.Use("Passed", "CREATE TABLE Area (Name varchar(20))")
+        si.Use("Passed", "CREATE TABLE Area (Name varchar(20))", "CREATE VIEW vArea AS SELECT Name FROM Area")
         si.Use("Default")
         Using cn = si.Open("Passed")
             MSSQLFun.AddTableColumn("Area", "Note", MSSQLDataType.TypeVarchar, 20, cn)
@@ -132,6 +132,8 @@ Public Class CatalogTests
             Assert.Equal({"20", "40", "4"}, StandIn.Col(dt, "DataLength"))
             MSSQLFun.DropTableColumn("Area", "Note", cn)
             Assert.Equal({"Name", "Qty"}, StandIn.Col(MSSQLFun.GetAllTableColsDT("Area", parSqlCn:=cn), "ColName"))
+            ' A view that reads the table keeps working.
+            Assert.Empty(DBSQLTool.GetDBTable("SELECT Name FROM vArea", Nothing, cn).Rows)
         End Using
         Assert.Empty(DBSQLTool.GetDBTable("SELECT name FROM sysobjects WHERE type = 'U'").Rows)
     End Sub

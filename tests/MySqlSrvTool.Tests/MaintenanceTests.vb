@@ -57,6 +57,7 @@ Public Class MaintenanceTests
             Assert.Equal(parRecovery, other.Server.RecoveryModels.GetValueOrDefault("Logs"))
             ' The pooled connection that ran USE Logs is back on its own database when used again.
             Assert.Empty(MSSQLFun.GetAllTablesDT(Nothing).Rows)
+            Assert.Equal(911, Assert.Throws(Of SqlClient.SqlException)(Sub() MSSQLFun.ClearDBLog("NoSuchDB")).Number)
         End Using
     End Sub
 

@@ -73,9 +73,11 @@ Public Class PivotTests
     <Fact>
     Public Sub RowDataToColNameDT_TurnsRowsIntoColumns()
         MakeSales("Pivot")
+        ' Items that are not plain names still name their columns.
+        si.Use("Pivot", "INSERT INTO Sales VALUES ('Bob', 'Old Tea', 1)", "INSERT INTO Sales VALUES ('Ann', '2023', 4)")
         Dim dt As DataTable = MSSQLDML.GetRowDataToColNameDT("Sales", "Item", "Val")
-        Assert.Equal({"Name", "Cake", "Tea"}, dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
-        Assert.Equal({"Ann|5|2", "Bob|0|3"}, Rows(dt))
+        Assert.Equal({"Name", "2023", "Cake", "Old Tea", "Tea"}, dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        Assert.Equal({"Ann|4|5|0|2", "Bob|0|0|1|3"}, Rows(dt))
     End Sub
 
     <Fact>
