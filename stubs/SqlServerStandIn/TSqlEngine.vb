@@ -567,9 +567,10 @@ Partial Friend Class TSqlEngine
                 Dim db As String = t(1).Text
                 RequireDb(db)
                 Open(db)
-            Case "BACKUP", "PRINT"
+            Case "BACKUP"
                 ' SQLite keeps no transaction log, so there is nothing to back up or truncate; the database must be there.
-                If s.Head = "BACKUP" Then RequireDb(t(2).Text)
+                RequireDb(t(2).Text)
+            Case "PRINT"
             Case "DBCC"
                 ' SHRINKFILE and SHRINKDATABASE give back free space: VACUUM.
                 If t.Count > 3 AndAlso t(1).IsW("SHRINKDATABASE") AndAlso Not t(3).Text.Equals(Database, StringComparison.OrdinalIgnoreCase) Then
