@@ -32,11 +32,10 @@ Public Class DBSQLTool
     End Function
 
     ''' <summary>
-    ''' Runs the SQL on the default connection and returns the first column of its first row as
-    ''' text; NULL and no row give "".
+    ''' Runs the SQL and returns the first column of its first row as text; NULL and no row give "".
     ''' </summary>
-    Public Shared Function GetDBVal(ByVal parSqlTxt As String) As String
-        Return RunCommand(parSqlTxt, Nothing, Nothing, Nothing, Function(cmd) cmd.ExecuteScalar() & "")
+    Public Shared Function GetDBVal(ByVal parSqlTxt As String, Optional ByVal parParams As DBBaseTool.ParameterCollection = Nothing, Optional ByVal parSqlCn As SqlConnection = Nothing, Optional ByVal parSqlTrans As SqlTransaction = Nothing) As String
+        Return RunCommand(parSqlTxt, parParams, parSqlCn, parSqlTrans, Function(cmd) cmd.ExecuteScalar() & "")
     End Function
 
     Private Shared Function RunCommand(Of T)(ByVal parSqlTxt As String, ByVal parParams As DBBaseTool.ParameterCollection, ByVal parSqlCn As SqlConnection, ByVal parSqlTrans As SqlTransaction, ByVal parRun As Func(Of SqlCommand, T)) As T

@@ -102,10 +102,11 @@ Public Class MSSQLDDL
         ' length and collation.
         Select Case LCase(parRow("DataType"))
             Case "decimal", "numeric"
-                ' Appending "" turns a DBNull IsIdentityFlag into an empty string, so a missing
-                ' flag gives no IDENTITY. IsNullFlag "1" gives NULL; any other value gives NOT
-                ' NULL.
-                CtrTMPSql += "[" & parRow("ColName") & "] [" & parRow("DataType") & "] " & IIf(parRow("IsIdentityFlag") & "" = "1", "IDENTITY(1,1)", "") & IIf(parRow("IsNullFlag") = "1", " ", " Not ") & " Null "
+                ' A DataLength holding precision and scale, such as "18,2", is written after the
+                ' type; any other DataLength leaves the server's default precision. Appending ""
+                ' turns a DBNull IsIdentityFlag into an empty string, so a missing flag gives no
+                ' IDENTITY. IsNullFlag "1" gives NULL; any other value gives NOT NULL.
+                CtrTMPSql += "[" & parRow("ColName") & "] [" & parRow("DataType") & "] " & IIf(InStr(parRow("DataLength") & "", ",") > 0, "(" & parRow("DataLength") & ") ", "") & IIf(parRow("IsIdentityFlag") & "" = "1", "IDENTITY(1,1)", "") & IIf(parRow("IsNullFlag") = "1", " ", " Not ") & " Null "
             Case "text", "ntext"
                 CtrTMPSql += "[" & parRow("ColName") & "] [" & parRow("DataType") & "] COLLATE Chinese_Taiwan_Stroke_CI_AS " & IIf(parRow("IsNullFlag") = "1", " ", " Not ") & " Null "
             Case "varchar", "nvarchar", "char", "nchar"

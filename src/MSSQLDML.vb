@@ -81,7 +81,7 @@ Public Class MSSQLDML
             Throw ex
         Finally
             '执行完毕后删除临时表
-            MyDBTools.DBCreateTempDT.DropSqlTempTable(TempSQLTName, Nothing, Nothing)
+            MyDBTools.DBCreateTempDT.DropSqlTempTable(TempSQLTName, parSqlCn, parSqlTrans)
         End Try
     End Function
 
@@ -125,7 +125,7 @@ Public Class MSSQLDML
             Throw ex
         Finally
             '执行完毕后删除临时表
-            MyDBTools.DBCreateTempDT.DropSqlTempTable(TempSQLTName, Nothing, Nothing)
+            MyDBTools.DBCreateTempDT.DropSqlTempTable(TempSQLTName, parSqlCn, parSqlTrans)
         End Try
     End Function
 
@@ -156,18 +156,20 @@ Public Class MSSQLDML
                                                    , parNewColHeaderName _
                                                      , parNewValHeaderName _
                                                      , parConvertColToRowData _
-                                                     , parSelectTxt, parWhereTxt, parOrderTxt)
+                                                     , parSelectTxt, parWhereTxt, IIf(parSaveToTempTable, Nothing, parOrderTxt), parSqlCn, parSqlTrans)
         Else
             SqlStr = GetColNameToRowDataSqlTxt2005(parTableName _
                                                    , parNewColHeaderName _
                                                      , parNewValHeaderName _
                                                      , parConvertColToRowData _
-                                                     , parSelectTxt, parWhereTxt, parOrderTxt)
+                                                     , parSelectTxt, parWhereTxt, IIf(parSaveToTempTable, Nothing, parOrderTxt), parSqlCn, parSqlTrans)
         End If
 
         Dim Result As String = ""
         If parSaveToTempTable Then
-            Result = MyDBTools.DBCreateTempDT.GetSqlTempDTName(SqlStr, parSqlCn:=parSqlCn, parSqlTrans:=parSqlTrans)
+            ' The rows are kept in a new table, and the text returned reads them from it; an ORDER BY
+            ' is not allowed in the query that fills the table, so the order is given here.
+            Result = " Select * From " & MyDBTools.DBCreateTempDT.GetSqlTempDTName(SqlStr, parSqlCn:=parSqlCn, parSqlTrans:=parSqlTrans) & IIf(parOrderTxt <> Nothing, " Order By " & parOrderTxt, "")
         Else
             Result = SqlStr
         End If
@@ -222,11 +224,13 @@ Public Class MSSQLDML
                                                     , Optional ByVal parSelectTxt As String = Nothing _
                                                     , Optional ByVal parWhereTxt As String = Nothing _
                                                     , Optional ByVal parOrderTxt As String = Nothing _
+                                                    , Optional ByRef parSqlCn As SqlConnection = Nothing _
+                                                    , Optional ByRef parSqlTrans As SqlTransaction = Nothing _
                                                     ) As String
         Dim SqlStrBlr As New System.Text.StringBuilder
         '获取原始数据的字段
         '用来拼接原数据不会变化的列
-        Dim TColHDT As DataTable = MyDBTools.DBSQLTool.GetDBTable(MSSQLFun.GetAllColFrmSQL(parTableName, Nothing, Nothing, Nothing, Nothing, Nothing))
+        Dim TColHDT As DataTable = MyDBTools.DBSQLTool.GetDBTable(MSSQLFun.GetAllColFrmSQL(parTableName, Nothing, Nothing, Nothing, Nothing, Nothing), Nothing, parSqlCn, parSqlTrans)
         Dim Result As String
         '新的列
         Dim NewSelCol As String = ""
@@ -269,17 +273,17 @@ Public Class MSSQLDML
                 .Append(" Max(Case When [" & parNewColHeaderName & "]= ' +  quotename([" & parNewColHeaderName & "], '''') ")
                 .Append("+ ' Then [" & parNewValHeaderName & "] ")
                 .Append(" Else 0 End)'" & vbCrLf)
-                .Append("             From " & parTableName & vbCrLf)
+                .Append("             From " & parTableName & " Where 1=1 " & parWhereTxt & vbCrLf)
                 .Append("           Group By " & parNewColHeaderName & vbCrLf)
                 '拼接原始行数据列
-                .Append(" Select  '" & NSelTxt & "' +  @SqlTxt + 'From " & parTableName & vbCrLf)
+                .Append(" Select  '" & NSelTxt & "' +  @SqlTxt + 'From " & parTableName & " Where 1=1 " & Replace(parWhereTxt, "'", "''") & vbCrLf)
                 '拼接分组列
-                .Append(" Group By " & NoLookUpCol & vbCrLf)
+                .Append(" Group By " & NoLookUpCol & IIf(parOrderTxt <> Nothing, " Order By " & Replace(parOrderTxt, "'", "''"), "") & vbCrLf)
                 .Append("'" & vbCrLf)
             End With
 
         End If
-        Result = MyDBTools.DBSQLTool.GetDBVal(SqlStrBlr.ToString)
+        Result = MyDBTools.DBSQLTool.GetDBVal(SqlStrBlr.ToString, Nothing, parSqlCn, parSqlTrans)
 
         Return Result
     End Function
@@ -307,7 +311,7 @@ Public Class MSSQLDML
                                                  ) As DataTable
 
         Dim ColNameTurnToRowDataSql As String = GetRowDataToColNameSqlTxt(parTableName, parNewColHeaderName, parNewValHeaderName _
-                                                  , parSelectTxt, parWhereTxt, parOrderTxt)
+                                                  , parSelectTxt, parWhereTxt, parOrderTxt, parSqlCn, parSqlTrans)
         '获取转换后的数据
         Return MyDBTools.DBSQLTool.GetDBTable(ColNameTurnToRowDataSql, Nothing, parSqlCn, parSqlTrans)
     End Function
@@ -332,13 +336,15 @@ Public Class MSSQLDML
                                                     , Optional ByVal parSelectTxt As String = Nothing _
                                                     , Optional ByVal parWhereTxt As String = Nothing _
                                                     , Optional ByVal parOrderTxt As String = Nothing _
+                                                    , Optional ByRef parSqlCn As SqlConnection = Nothing _
+                                                    , Optional ByRef parSqlTrans As SqlTransaction = Nothing _
                                                     ) As String
         Dim SqlStrBlr As New System.Text.StringBuilder
         If parNewColHeaderName & "" = "" Then parNewColHeaderName = "DataName"
         If parNewValHeaderName & "" = "" Then parNewValHeaderName = "DataVal"
         '获取原始数据的字段
         '用来拼接原数据不会变化的列
-        Dim ColTmpDT As DataTable = MyDBTools.DBSQLTool.GetDBTable(MSSQLFun.GetAllColFrmSQL(parTableName, Nothing, Nothing, Nothing, Nothing, Nothing))
+        Dim ColTmpDT As DataTable = MyDBTools.DBSQLTool.GetDBTable(MSSQLFun.GetAllColFrmSQL(parTableName, Nothing, Nothing, Nothing, Nothing, Nothing), Nothing, parSqlCn, parSqlTrans)
         '新的列
         Dim NewSelCol As String = ""
         '排除字段
@@ -382,7 +388,7 @@ Public Class MSSQLDML
                 .Append("               + ', " & "[" & parNewColHeaderName & "]='" & " + quotename(name, '''') " & vbCrLf)
                 .Append("               + ', " & "[" & parNewValHeaderName & "]='" & " + quotename(name) " & vbCrLf)
                 '拼接原始行数据列
-                .Append("               + ' From " & parTableName & " ' + Char(13) As SqlTxt " & vbCrLf)
+                .Append("               + ' From " & parTableName & " Where 1=1 " & Replace(parWhereTxt, "'", "''") & " ' + Char(13) As SqlTxt " & vbCrLf)
                 .Append("       From syscolumns Where ID=object_id('" & parTableName & "')" & vbCrLf)
                 .Append("           And Name Not In( " & NoLookUpCol & ")" & vbCrLf)
                 .Append("           Order By colid" & vbCrLf)
@@ -390,7 +396,7 @@ Public Class MSSQLDML
 
         End If
 
-        Dim OSqlDT As DataTable = MyDBTools.DBSQLTool.GetDBTable(SqlStrBlr.ToString)
+        Dim OSqlDT As DataTable = MyDBTools.DBSQLTool.GetDBTable(SqlStrBlr.ToString, Nothing, parSqlCn, parSqlTrans)
         Dim Result As String = ""
         For i As Integer = 0 To OSqlDT.Rows.Count - 1
             If Result <> Nothing Then
@@ -398,6 +404,7 @@ Public Class MSSQLDML
             End If
             Result &= OSqlDT.Rows(i)("SqlTxt") & ""
         Next
+        If parOrderTxt <> Nothing Then Result &= vbCrLf & " Order By " & parOrderTxt
         Return Result
     End Function
     '2015-03-18 23:18:16
@@ -419,13 +426,15 @@ Public Class MSSQLDML
                                                     , Optional ByVal parSelectTxt As String = Nothing _
                                                     , Optional ByVal parWhereTxt As String = Nothing _
                                                     , Optional ByVal parOrderTxt As String = Nothing _
+                                                    , Optional ByRef parSqlCn As SqlConnection = Nothing _
+                                                    , Optional ByRef parSqlTrans As SqlTransaction = Nothing _
                                                     ) As String
         Dim SqlStrBlr As New System.Text.StringBuilder
         If parNewColHeaderName & "" = "" Then parNewColHeaderName = "DataName"
         If parNewValHeaderName & "" = "" Then parNewValHeaderName = "DataVal"
         '获取原始数据的字段
         '用来拼接原数据不会变化的列
-        Dim ColTmpDT As DataTable = MyDBTools.DBSQLTool.GetDBTable(MSSQLFun.GetAllColFrmSQL(parTableName, Nothing, Nothing, Nothing, Nothing, Nothing))
+        Dim ColTmpDT As DataTable = MyDBTools.DBSQLTool.GetDBTable(MSSQLFun.GetAllColFrmSQL(parTableName, Nothing, Nothing, Nothing, Nothing, Nothing), Nothing, parSqlCn, parSqlTrans)
         '新的列
         Dim NewSelCol As String = ""
         '排除字段
@@ -469,7 +478,7 @@ Public Class MSSQLDML
                 .Append("               + ', " & "[" & parNewColHeaderName & "]='" & " + quotename(name, '''') " & vbCrLf)
                 .Append("               + ', " & "[" & parNewValHeaderName & "]='" & " + quotename(name) " & vbCrLf)
                 '拼接原始行数据列
-                .Append("               + ' From " & parTableName & " ' + Char(13) " & vbCrLf)
+                .Append("               + ' From " & parTableName & " Where 1=1 " & Replace(parWhereTxt, "'", "''") & " ' + Char(13) " & vbCrLf)
                 .Append("       From syscolumns Where ID=object_id('" & parTableName & "')" & vbCrLf)
                 .Append("           And Name Not In( " & NoLookUpCol & ")" & vbCrLf)
                 .Append("           Order By colid" & vbCrLf)
@@ -477,7 +486,8 @@ Public Class MSSQLDML
             End With
 
         End If
-        Dim Result As String = MyDBTools.DBSQLTool.GetDBVal(SqlStrBlr.ToString)
+        Dim Result As String = MyDBTools.DBSQLTool.GetDBVal(SqlStrBlr.ToString, Nothing, parSqlCn, parSqlTrans)
+        If parOrderTxt <> Nothing Then Result &= " Order By " & parOrderTxt
         Return Result
     End Function
 
@@ -529,7 +539,7 @@ Public Class MSSQLDML
             NewSelCol = " Select " + NewSelCol
             Dim NSelTxt As String = ""
             If parSelectTxt <> Nothing Then
-                If Trim(parSelectTxt).IndexOf(",") >= 0 Then
+                If Trim(parSelectTxt).IndexOf(",") = 0 Then
                     NSelTxt = NewSelCol & parSelectTxt
                 Else
                     NSelTxt = parSelectTxt
@@ -547,10 +557,10 @@ Public Class MSSQLDML
                 .Append(" Max(Case When [" & parNewColHeaderName & "]= ' +  quotename([" & parNewColHeaderName & "], '''') " & vbCrLf)
                 .Append("+ ' Then [" & parNewValHeaderName & "] " & vbCrLf)
                 .Append(" Else 0 End)'" & vbCrLf)
-                .Append("             From " & parTableName & vbCrLf)
+                .Append("             From " & parTableName & " Where 1=1 " & parWhereTxt & vbCrLf)
                 .Append("           Group By " & parNewColHeaderName & vbCrLf)
                 '拼接原始行数据列
-                .Append(" Select  '" & NSelTxt & "' +  @SqlTxt + 'From " & parTableName & " Group By " & NoLookUpCol & "'" & vbCrLf)
+                .Append(" Select  '" & NSelTxt & "' +  @SqlTxt + 'From " & parTableName & " Where 1=1 " & Replace(parWhereTxt, "'", "''") & " Group By " & NoLookUpCol & IIf(parOrderTxt <> Nothing, " Order By " & Replace(parOrderTxt, "'", "''"), "") & "'" & vbCrLf)
             End With
 
         End If
@@ -607,7 +617,7 @@ Public Class MSSQLDML
             NewSelCol = " Select " + NewSelCol
             Dim NSelTxt As String = ""
             If parSelectTxt <> Nothing Then
-                If Trim(parSelectTxt).IndexOf(",") >= 0 Then
+                If Trim(parSelectTxt).IndexOf(",") = 0 Then
                     NSelTxt = NewSelCol & parSelectTxt
                 Else
                     NSelTxt = parSelectTxt
@@ -625,10 +635,10 @@ Public Class MSSQLDML
                 .Append(" Max(Case When [" & parNewColHeaderName & "]= ' +  quotename([" & parNewColHeaderName & "], '''') ")
                 .Append("+ ' Then [" & parNewValHeaderName & "] ")
                 .Append(" Else 0 End)'" & vbCrLf)
-                .Append("             From " & parTableName & vbCrLf)
+                .Append("             From " & parTableName & " Where 1=1 " & parWhereTxt & vbCrLf)
                 .Append("           Group By " & parNewColHeaderName & vbCrLf)
                 '拼接原始行数据列
-                .Append(" Select  '" & NSelTxt & "' +  @SqlTxt + 'From " & parTableName & " Group By " & NoLookUpCol & "'" & vbCrLf)
+                .Append(" Select  '" & NSelTxt & "' +  @SqlTxt + 'From " & parTableName & " Where 1=1 " & Replace(parWhereTxt, "'", "''") & " Group By " & NoLookUpCol & IIf(parOrderTxt <> Nothing, " Order By " & Replace(parOrderTxt, "'", "''"), "") & "'" & vbCrLf)
             End With
 
         End If
@@ -684,7 +694,7 @@ Public Class MSSQLDML
             NewSelCol = " Select " + NewSelCol
             Dim NSelTxt As String = ""
             If parSelectTxt <> Nothing Then
-                If Trim(parSelectTxt).IndexOf(",") >= 0 Then
+                If Trim(parSelectTxt).IndexOf(",") = 0 Then
                     NSelTxt = NewSelCol & parSelectTxt
                 Else
                     NSelTxt = parSelectTxt
@@ -702,10 +712,10 @@ Public Class MSSQLDML
                 .Append(" Max(Case When [" & parNewColHeaderName & "]= ' +  quotename([" & parNewColHeaderName & "], '''') ")
                 .Append("+ ' Then [" & parNewValHeaderName & "] ")
                 .Append(" Else 0 End)'" & vbCrLf)
-                .Append("             From " & parTableName & vbCrLf)
+                .Append("             From " & parTableName & " Where 1=1 " & parWhereTxt & vbCrLf)
                 .Append("           Group By " & parNewColHeaderName & vbCrLf)
                 '拼接原始行数据列
-                .Append(" Select  '" & NSelTxt & "' +  @SqlTxt + 'From " & parTableName & " Group By " & NoLookUpCol & "'" & vbCrLf)
+                .Append(" Select  '" & NSelTxt & "' +  @SqlTxt + 'From " & parTableName & " Where 1=1 " & Replace(parWhereTxt, "'", "''") & " Group By " & NoLookUpCol & IIf(parOrderTxt <> Nothing, " Order By " & Replace(parOrderTxt, "'", "''"), "") & "'" & vbCrLf)
             End With
 
         End If

@@ -3,11 +3,13 @@ Imports System.Data.SqlClient
 Imports System.Text
 Public Class MSSQLFun
     'Table
-    Public Shared Function GetTableSql(ByVal parTableName As String) As String
-        ' Descriptions come from sysproperties and are cut to 100 characters; this query has no
-        ' version branch. The table name must match exactly, with quotes doubled, and TABLE_SCHEMA
-        ' is not filtered, so same-named tables in other schemas all appear.
+    Public Shared Function GetTableSql(ByVal parTableName As String, Optional ByRef parSqlCn As SqlConnection = Nothing) As String
+        ' Descriptions are cut to 100 characters. They come from sysproperties on 2000 and when
+        ' the version is unknown, as in GetAllColFrmSQL, and from sys.extended_properties, class 1,
+        ' on later versions. The table name must match exactly, with quotes doubled, and
+        ' TABLE_SCHEMA is not filtered, so same-named tables in other schemas all appear.
         Dim strSQL As String
+        Dim is2000 As Boolean = GetMSSQLVersion(parSqlCn) <= MSSqlVersion.SQL2000
         strSQL = " SELECT    [TableName] = i_s.TABLE_NAME " & vbCrLf & _
 " , [ColName] = i_s.COLUMN_NAME " & vbCrLf & _
 " , [Description] = IsNull(Convert(varchar(100), s.value),'') " & vbCrLf & _
@@ -17,8 +19,8 @@ Public Class MSSQLFun
 " From " & vbCrLf & _
 " ( " & vbCrLf & _
 " INFORMATION_SCHEMA.COLUMNS i_s " & vbCrLf & _
-" LEFT OUTER JOIN sysproperties s On s.id = OBJECT_ID(i_s.TABLE_SCHEMA+'.'+i_s.TABLE_NAME) " & vbCrLf & _
-" AND s.smallid = i_s.ORDINAL_POSITION AND s.name = 'MS_Description' " & vbCrLf & _
+" LEFT OUTER JOIN " & IIf(is2000, "sysproperties s On s.id", "sys.extended_properties s On s.class = 1 AND s.major_id") & " = OBJECT_ID(i_s.TABLE_SCHEMA+'.'+i_s.TABLE_NAME) " & vbCrLf & _
+" AND s." & IIf(is2000, "smallid", "minor_id") & " = i_s.ORDINAL_POSITION AND s.name = 'MS_Description' " & vbCrLf & _
 " ) " & vbCrLf & _
 " Left Join " & vbCrLf & _
 " ( " & vbCrLf & _
@@ -79,9 +81,9 @@ Public Class MSSQLFun
          "         [TableName]= d.name " & vbCrLf & _
          "       , [ColName]=a.name " & vbCrLf & _
          "       , [Description]=IsNull(g.[value],'')   " & vbCrLf & _
-         "       , [PKFlag]= IsNull((SELECT 1 FROM sysobjects where xtype='PK' And parent_obj=a.id " & vbCrLf & _
-         "                           And name in ( SELECT name FROM sysindexes " & vbCrLf & _
-         "                                       WHERE indid in( SELECT indid FROM sysindexkeys WHERE id = a.id AND colid=a.colid ))) , 0)  " & vbCrLf & _
+         "       , [PKFlag]= IsNull((SELECT 1 FROM " & dbDot & "sysobjects where xtype='PK' And parent_obj=a.id " & vbCrLf & _
+         "                           And name in ( SELECT name FROM " & dbDot & "sysindexes " & vbCrLf & _
+         "                                       WHERE indid in( SELECT indid FROM " & dbDot & "sysindexkeys WHERE id = a.id AND colid=a.colid ))) , 0)  " & vbCrLf & _
          "       , [DataType]=b.name  " & vbCrLf & _
          "       , [DataLength]=(case when a.length<  COLUMNPROPERTY(a.id,a.name,'PRECISION') then a.length else  COLUMNPROPERTY(a.id,a.name,'PRECISION')  end )  " & vbCrLf & _
          "       , [IsIdentityFlag]=  COLUMNPROPERTY( a.id,a.name,'IsIdentity') " & vbCrLf & _
@@ -90,9 +92,9 @@ Public Class MSSQLFun
          "       , [DecimalLength]=IsNull(COLUMNPROPERTY(a.id,a.name,'Scale'),0)  " & vbCrLf & _
          "       , [IsNullFlag]=  a.isnullable  " & vbCrLf & _
          "       , [DefaultValue]=IsNull(e.text,'')  " & vbCrLf & _
-         "       , [RptPKFlag]= ( Case When IsNull((SELECT 1 FROM sysobjects where xtype='PK' And parent_obj=a.id " & vbCrLf & _
-         "                           And name in ( SELECT name FROM sysindexes " & vbCrLf & _
-         "                                       WHERE indid in( SELECT indid FROM sysindexkeys WHERE id = a.id AND colid=a.colid ))) , 0)='1' Then 'V' Else ''End )  " & vbCrLf & _
+         "       , [RptPKFlag]= ( Case When IsNull((SELECT 1 FROM " & dbDot & "sysobjects where xtype='PK' And parent_obj=a.id " & vbCrLf & _
+         "                           And name in ( SELECT name FROM " & dbDot & "sysindexes " & vbCrLf & _
+         "                                       WHERE indid in( SELECT indid FROM " & dbDot & "sysindexkeys WHERE id = a.id AND colid=a.colid ))) , 0)='1' Then 'V' Else ''End )  " & vbCrLf & _
          "       , [RptIsIdentityFlag]=  (Case When COLUMNPROPERTY( a.id,a.name,'IsIdentity')=1 Then 'V' Else ''End ) " & vbCrLf & _
          "       , [RptIsNullFlag]=  (Case When a.isnullable=0 Then 'X' Else '' End )  " & vbCrLf & _
          "   FROM " & dbDot & "syscolumns a  " & vbCrLf & _
@@ -121,9 +123,9 @@ Public Class MSSQLFun
          "         [TableName]= d.name " & vbCrLf & _
          "       , [ColName]=a.name " & vbCrLf & _
          "       , [Description]=IsNull(g.[value],'')   " & vbCrLf & _
-         "       , [PKFlag]= IsNull((SELECT 1 FROM sysobjects where xtype='PK' And parent_obj=a.id " & vbCrLf & _
-         "                           And name in ( SELECT name FROM sysindexes " & vbCrLf & _
-         "                                       WHERE indid in( SELECT indid FROM sysindexkeys WHERE id = a.id AND colid=a.colid ))) , 0)  " & vbCrLf & _
+         "       , [PKFlag]= IsNull((SELECT 1 FROM " & dbDot & "sysobjects where xtype='PK' And parent_obj=a.id " & vbCrLf & _
+         "                           And name in ( SELECT name FROM " & dbDot & "sysindexes " & vbCrLf & _
+         "                                       WHERE indid in( SELECT indid FROM " & dbDot & "sysindexkeys WHERE id = a.id AND colid=a.colid ))) , 0)  " & vbCrLf & _
          "       , [DataType]=b.name  " & vbCrLf & _
          "       , [DataLength]=(case when a.length<  COLUMNPROPERTY(a.id,a.name,'PRECISION') then a.length else  COLUMNPROPERTY(a.id,a.name,'PRECISION')  end )  " & vbCrLf & _
          "       , [IsIdentityFlag]=  COLUMNPROPERTY( a.id,a.name,'IsIdentity') " & vbCrLf & _
@@ -132,16 +134,16 @@ Public Class MSSQLFun
          "       , [DecimalLength]=IsNull(COLUMNPROPERTY(a.id,a.name,'Scale'),0)  " & vbCrLf & _
          "       , [IsNullFlag]=  a.isnullable  " & vbCrLf & _
          "       , [DefaultValue]=IsNull(e.text,'')  " & vbCrLf & _
-         "       , [RptPKFlag]= ( Case When IsNull((SELECT 1 FROM sysobjects where xtype='PK' And parent_obj=a.id " & vbCrLf & _
-         "                           And name in ( SELECT name FROM sysindexes " & vbCrLf & _
-         "                                       WHERE indid in( SELECT indid FROM sysindexkeys WHERE id = a.id AND colid=a.colid ))) , 0)='1' Then 'V' Else ''End )  " & vbCrLf & _
+         "       , [RptPKFlag]= ( Case When IsNull((SELECT 1 FROM " & dbDot & "sysobjects where xtype='PK' And parent_obj=a.id " & vbCrLf & _
+         "                           And name in ( SELECT name FROM " & dbDot & "sysindexes " & vbCrLf & _
+         "                                       WHERE indid in( SELECT indid FROM " & dbDot & "sysindexkeys WHERE id = a.id AND colid=a.colid ))) , 0)='1' Then 'V' Else ''End )  " & vbCrLf & _
          "       , [RptIsIdentityFlag]=  (Case When COLUMNPROPERTY( a.id,a.name,'IsIdentity')=1 Then 'V' Else ''End ) " & vbCrLf & _
          "       , [RptIsNullFlag]=  (Case When a.isnullable=0 Then 'X' Else '' End )  " & vbCrLf & _
          "   FROM " & dbDot & "syscolumns a  " & vbCrLf & _
          "            Join " & dbDot & "sysobjects d on a.id=d.id  " & vbCrLf & _
          "           Left Join " & dbDot & "systypes b on a.xusertype=b.xusertype " & vbCrLf & _
          "           left join " & dbDot & "syscomments e on a.cdefault=e.id " & vbCrLf & _
-         "           left join sys.extended_properties g on a.id=g.major_id and a.colid=g.minor_id and g.class=1 " & vbCrLf & _
+         "           left join " & IIf(parDBName <> Nothing, "[" & Replace(parDBName, "]", "]]") & "].", "") & "sys.extended_properties g on a.id=g.major_id and a.colid=g.minor_id and g.class=1 " & vbCrLf & _
          "           --left join sys.extended_properties f on d.id=f.major_id and f.minor_id=0 " & vbCrLf & _
          "   Where 1=1 " & vbCrLf
         If parTableName <> Nothing Then strSQL &= " And d.name='" & Replace(parTableName, "'", "''") & "'" & vbCrLf

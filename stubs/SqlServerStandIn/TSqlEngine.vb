@@ -447,6 +447,8 @@ Partial Friend Class TSqlEngine
         If other Then Attach(db)
         Dim view As String = If(system, schema & ".", "") & name.ToLowerInvariant()
         If CatalogViews.Contains(view) Then
+            ' SQL Server 2005 and later have no sysproperties.
+            If view = "sysproperties" AndAlso Val(server.Version) >= 9 Then Throw New TSqlError(208, "Invalid object name 'sysproperties'.")
             needs.Add((db, view))
             If i < t.Count AndAlso t(i).IsS("(") Then i = Match(t, i) + 1
             Return Q(db & "$" & view)

@@ -72,6 +72,8 @@ Public Class CatalogTests
         Assert.Equal({"1", "0", "0", "0"}, StandIn.Col(dt, "IsIdentityFlag"))
         Assert.Equal({"0", "0", "1", "1"}, StandIn.Col(dt, "IsNullFlag"))
         Assert.Equal({"V", "", "", ""}, StandIn.Col(dt, "RptIsIdentityFlag"))
+        Assert.Contains("AND i_s.TABLE_NAME ='O''Brien' ", MSSQLFun.GetTableSql("O'Brien"))
+        ' The 2008 R2 form reads descriptions from sys.extended_properties.
         dt = DBSQLTool.GetDBTable(MSSQLFun.GetTableSql("Shop"))
         Assert.Equal({"Id", "Code", "Name", "Price"}, StandIn.Col(dt, "ColName"))
         Assert.Equal({"0", "1", "0", "0"}, StandIn.Col(dt, "PKFlag"))
@@ -94,6 +96,7 @@ Public Class CatalogTests
     Public Sub ColFrmSQL_PicksTheFormByVersionAndReadsOtherDatabases()
         MakeShop("Home")
         si.Use("Away", "CREATE TABLE Remote (Code char(3) NOT NULL, Qty int)")
+        Assert.Equal({"0", "1", "0", "0"}, StandIn.Col(MSSQLFun.GetAllTableColsDT("Shop", "Home"), "PKFlag"))
         si.Use("Home")
         Assert.Contains("sys.extended_properties", MSSQLFun.GetAllColFrmSQL("Shop"))
         Assert.Equal({"Code", "Qty"}, StandIn.Col(MSSQLFun.GetAllTableColsDT("Remote", "Away"), "ColName"))
@@ -101,6 +104,7 @@ Public Class CatalogTests
         Using old As New StandIn("8.00.2039")
             old.Use("Old", "CREATE TABLE T (Code char(3))")
             Assert.Contains("sysproperties", MSSQLFun.GetAllColFrmSQL("T"))
+            Assert.Contains("sysproperties s On s.id", MSSQLFun.GetTableSql("T"))
             Assert.Equal({"Code"}, StandIn.Col(MSSQLFun.GetAllTableColsDT("T"), "ColName"))
         End Using
     End Sub

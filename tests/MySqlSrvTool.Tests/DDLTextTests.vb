@@ -28,9 +28,9 @@ Public Class DDLTextTests
 
     <Fact>
     Public Sub CreateTableSQL_WritesColumnsThenKeyInRowOrder()
-        Dim dt As DataTable = ColTable({"Name", "varchar", 50, 0, Nothing, 1}, {"Id", "int", 4, 0, 1, 0}, {"Code", "char", 3, 1, 0, 1})
+        Dim dt As DataTable = ColTable({"Name", "varchar", 50, 0, Nothing, 1}, {"Id", "int", 4, 0, 1, 0}, {"Code", "char", 3, 1, 0, 1}, {"Price", "decimal", "18,2", 1, 0, 0})
         Dim strSql As String = MSSQLDDL.CreateTableSQL(dt, "Shop")
-        Assert.StartsWith(" Create Table [dbo].[Shop] (" & vbCrLf & "[Name] [varchar] (50) COLLATE Chinese_Taiwan_Stroke_CI_AS  Not  Null , [Id] [int] IDENTITY(1,1) Not  Null , [Code] [char] (3) COLLATE Chinese_Taiwan_Stroke_CI_AS   Null ", strSql)
+        Assert.StartsWith(" Create Table [dbo].[Shop] (" & vbCrLf & "[Name] [varchar] (50) COLLATE Chinese_Taiwan_Stroke_CI_AS  Not  Null , [Id] [int] IDENTITY(1,1) Not  Null , [Code] [char] (3) COLLATE Chinese_Taiwan_Stroke_CI_AS   Null , [Price] [decimal] (18,2)   Null ", strSql)
         Assert.Contains(" ALTER TABLE [dbo].[Shop] WITH NOCHECK ADD ", strSql)
         Assert.Contains("CONSTRAINT [PK_Shop] PRIMARY KEY  CLUSTERED " & vbCrLf & " (" & vbCrLf & "[Name]" & vbCrLf & ", [Code]" & vbCrLf, strSql)
         Assert.EndsWith("    ;" & vbCrLf, strSql)

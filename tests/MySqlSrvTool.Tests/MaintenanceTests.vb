@@ -32,6 +32,8 @@ Public Class MaintenanceTests
             MSSQLFun.CreateSQLFnTableSchemaDT(cn)
             Dim dt As DataTable = MSSQLFun.GetObjectContentDT("IF", cn)
             Assert.Equal({"fn_GetTableSchemaDT"}, StandIn.Col(dt, "name"))
+            ' An inline function is not an assembly one.
+            Assert.Empty(MSSQLFun.GetAllSQLObject(cn, SQLXType.Assembly_Table_Valued_Function).Rows)
             Assert.Contains("sys.extended_properties", dt.Rows(0)("text").ToString())
             Dim ex = Assert.Throws(Of SqlClient.SqlException)(Sub() MSSQLFun.CreateSQLFnTableSchemaDT(cn))
             Assert.Equal(2714, ex.Number)

@@ -42,6 +42,7 @@ Public Class PivotTests
         Assert.Contains(vbCr & "Union All   Select Name", str2005)
         Assert.Equal(Unpivoted, Rows(DBSQLTool.GetDBTable(str2005)))
         Assert.Equal(Unpivoted, Rows(DBSQLTool.GetDBTable(MSSQLDML.GetColNameToRowDataSqlTxt2000("Score", "Quarter", "Val", Quarters))))
+        Assert.Equal({"Ann|Q3|3", "Ann|Q2|2", "Ann|Q1|1"}, Rows(DBSQLTool.GetDBTable(MSSQLDML.GetColNameToRowDataSqlTxt2000("Score", "Quarter", "Val", Quarters, Nothing, " And Name = 'Ann'", "Quarter Desc"))))
         Using old As New StandIn("8.00.2039")
             MakeScore(old, "Forms")
             Dim str2000 As String = MSSQLDML.GetColNameToRowDataSqlTxt("Score", "", Nothing, Quarters)
@@ -57,17 +58,19 @@ Public Class PivotTests
         Assert.Equal({"Ann|2|3|3|Q1|1", "Bob|5|6|6|Q1|4"}, Rows(dt))
         dt = DBSQLTool.GetDBTable(MSSQLDML.GetColNameToRowDataSqlTxt2005("Score", "Quarter", "Val", {"Q1"}, "Select Name As Who"))
         Assert.Equal("Who", dt.Columns(0).ColumnName)
-        Dim strTable As String = MSSQLDML.GetColNameToRowDataSqlTxt("Score", "Quarter", "Val", Quarters, True)
-        Assert.StartsWith("ZTemp", strTable)
-        Assert.Equal(Unpivoted, Rows(DBSQLTool.GetDBTable("SELECT Name, Quarter, Val FROM " & strTable)))
+        ' Saved to a work table, the rows of the where text are read back from it in the order asked for.
+        Assert.Equal({"Bob|Q3|6", "Bob|Q2|5", "Bob|Q1|4"}, Rows(MSSQLDML.GetColNameToRowDataDT("Score", "Quarter", "Val", Quarters, True, Nothing, " And Name = 'Bob'", "Quarter Desc")))
     End Sub
 
     <Fact>
     Public Sub ColNameToRowDataDTBySQLQuery_LeavesNoWorkTable()
         MakeScore(si, "Query")
-        Dim dt As DataTable = MSSQLDML.GetColNameToRowDataDTBySQLQuery("SELECT Name, Q1, Q2 FROM Score WHERE Name = 'Ann'", "Quarter", "Val", {"Q1", "Q2"})
-        Assert.Equal({"Ann|Q1|1", "Ann|Q2|2"}, Rows(dt))
-        Assert.Equal({"Score"}, StandIn.Col(MSSQLFun.GetAllTablesDT(Nothing), "name"))
+        si.Use("QueryDefault")
+        Using cn = si.Open("Query")
+            Dim dt As DataTable = MSSQLDML.GetColNameToRowDataDTBySQLQuery("SELECT Name, Q1, Q2 FROM Score WHERE Name = 'Ann'", "Quarter", "Val", {"Q1", "Q2"}, parSqlCn:=cn)
+            Assert.Equal({"Ann|Q1|1", "Ann|Q2|2"}, Rows(dt))
+            Assert.Equal({"Score"}, StandIn.Col(MSSQLFun.GetAllTablesDT(cn), "name"))
+        End Using
     End Sub
 
     <Fact>
@@ -86,16 +89,24 @@ Public Class PivotTests
         For Each strSql As String In {MSSQLDML.GetRowDataToColNameSqlTxt2000("Sales", "[Item]", "Val"), MSSQLDML.GetRowDataToColNameSqlTxt2005("Sales", "Item", "[Val]"), MSSQLDML.GetRowDataToColNameSqlTxt2005V1("Sales", "Item", "Val")}
             Assert.Equal({"Ann|5|2", "Bob|0|3"}, Rows(DBSQLTool.GetDBTable(strSql)))
         Next
-        Assert.Equal({"Ann|2|5|2", "Bob|1|0|3"}, Rows(DBSQLTool.GetDBTable(MSSQLDML.GetRowDataToColNameSqlTxt("Sales", "Item", "Val", ", Count(*) As N"))))
-        Assert.Equal({"Ann", "Bob"}, StandIn.Col(DBSQLTool.GetDBTable(MSSQLDML.GetRowDataToColNameSqlTxt("Sales", "Item", "Val", "Select Name As Who")), "Who"))
+        For Each strSql As String In {MSSQLDML.GetRowDataToColNameSqlTxt2000("Sales", "Item", "Val", "Select Name As Who, Count(*) As N", " And Val > 2", "Who Desc"),
+                                      MSSQLDML.GetRowDataToColNameSqlTxt2005("Sales", "Item", "Val", "Select Name As Who, Count(*) As N", " And Val > 2", "Who Desc"),
+                                      MSSQLDML.GetRowDataToColNameSqlTxt2005V1("Sales", "Item", "Val", "Select Name As Who, Count(*) As N", " And Val > 2", "Who Desc")}
+            Assert.Equal({"Bob|1|0|3", "Ann|1|5|0"}, Rows(DBSQLTool.GetDBTable(strSql)))
+        Next
+        Assert.Equal({"Ann|1|5|0", "Bob|1|0|3"}, Rows(DBSQLTool.GetDBTable(MSSQLDML.GetRowDataToColNameSqlTxt("Sales", "Item", "Val", ", Count(*) As N", " And Val > 2"))))
+        Assert.Equal({"Bob", "Ann"}, StandIn.Col(DBSQLTool.GetDBTable(MSSQLDML.GetRowDataToColNameSqlTxt("Sales", "Item", "Val", "Select Name As Who", Nothing, "Who Desc")), "Who"))
     End Sub
 
     <Fact>
     Public Sub RowDataToColNameDTBySQLQuery_LeavesNoWorkTable()
         MakeSales("PivotQuery")
-        Dim dt As DataTable = MSSQLDML.GetRowDataToColNameDTBySQLQuery("SELECT Name, Item, Val FROM Sales WHERE Val > 2", "Item", "Val")
-        Assert.Equal({"Ann|5|0", "Bob|0|3"}, Rows(dt))
-        Assert.Equal({"Sales"}, StandIn.Col(MSSQLFun.GetAllTablesDT(Nothing), "name"))
+        si.Use("PivotQueryDefault")
+        Using cn = si.Open("PivotQuery")
+            Dim dt As DataTable = MSSQLDML.GetRowDataToColNameDTBySQLQuery("SELECT Name, Item, Val FROM Sales WHERE Val > 2", "Item", "Val", parSqlCn:=cn)
+            Assert.Equal({"Ann|5|0", "Bob|0|3"}, Rows(dt))
+            Assert.Equal({"Sales"}, StandIn.Col(MSSQLFun.GetAllTablesDT(cn), "name"))
+        End Using
     End Sub
 
 End Class

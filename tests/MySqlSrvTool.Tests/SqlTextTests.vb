@@ -5,23 +5,17 @@
 Public Class SqlTextTests
 
     <Fact>
-    Public Sub TableSql_DoublesQuotesInTheName()
-        Dim strSql As String = MSSQLFun.GetTableSql("O'Brien")
-        Assert.Contains("AND i_s.TABLE_NAME ='O''Brien' ", strSql)
-        Assert.EndsWith(" Order By   i_s.TABLE_NAME, i_s.ORDINAL_POSITION", strSql)
-    End Sub
-
-    <Fact>
     Public Sub AllColFrmSQL_BothFormsTakeDatabaseWhereAndOrder()
         For Each strSql As String In {MSSQLFun.GetAllColFrmSQL2000("O'x", "My]DB", Nothing, " And a.colid > 1", "a.name"),
                                       MSSQLFun.GetAllColFrmSQL2005("O'x", "My]DB", Nothing, " And a.colid > 1", "a.name")}
             Assert.StartsWith(" Select Top 100 Percent", strSql)
             Assert.Contains("FROM [My]]DB].dbo.syscolumns a", strSql)
             Assert.Contains("Join [My]]DB].dbo.sysobjects d on a.id=d.id", strSql)
+            Assert.Contains("(SELECT 1 FROM [My]]DB].dbo.sysobjects where xtype='PK'", strSql)
             Assert.EndsWith(" Where 1=1 " & vbCrLf & " And d.name='O''x'" & vbCrLf & " And a.colid > 1 Order By a.name", strSql)
         Next
         Assert.Contains("left join [My]]DB].dbo.sysproperties g", MSSQLFun.GetAllColFrmSQL2000("T", "My]DB"))
-        Assert.Contains("left join sys.extended_properties g", MSSQLFun.GetAllColFrmSQL2005("T", "My]DB"))
+        Assert.Contains("left join [My]]DB].sys.extended_properties g", MSSQLFun.GetAllColFrmSQL2005("T", "My]DB"))
     End Sub
 
     <Fact>
