@@ -1,6 +1,6 @@
 ''' <summary>
-''' The jobs that read the server's catalog and change columns (J6 to J12), on the SQL Server
-''' stand-in, with the DDL of J1 to J3 run there too.
+''' The jobs that read the server's catalog and change columns, on the SQL Server stand-in, with
+''' the index, table and column DDL run there too.
 ''' </summary>
 Public Class CatalogTests
     Implements IClassFixture(Of StandIn)

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The jobs that only write T-SQL text: index, table, column, database and restore DDL (J1 to J4).
+''' The jobs that only write T-SQL text: index, table, column, database and restore DDL.
 ''' </summary>
 Public Class DDLTextTests
 

@@ -1,6 +1,6 @@
 ''' <summary>
-''' The schema function (J13), log clearing (J14), index rebuilds (J15) and linked servers (J16)
-''' on the SQL Server stand-in.
+''' The schema function, log clearing, index rebuilds and linked servers on the SQL Server
+''' stand-in.
 ''' </summary>
 Public Class MaintenanceTests
     Implements IClassFixture(Of StandIn)

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Columns to rows (J17) and rows to columns (J18) on the SQL Server stand-in.
+''' Columns to rows and rows to columns on the SQL Server stand-in.
 ''' </summary>
 Public Class PivotTests
     Implements IClassFixture(Of StandIn)

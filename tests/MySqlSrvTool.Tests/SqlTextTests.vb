@@ -1,6 +1,6 @@
 ''' <summary>
-''' The jobs that write query text: column metadata (J5), rows to a string (J19) and the clear-log
-''' texts that J14 runs.
+''' The jobs that write query text: column metadata, rows to a string and the clear-log texts
+''' that ClearDBLog runs.
 ''' </summary>
 Public Class SqlTextTests
 
