@@ -15,10 +15,10 @@ Public Class MSSQLDDL
     ''' <remarks></remarks>
     Public Shared Function CreateTableSQL(ByVal parDT As DataTable, ByVal parTableName As String, Optional ByVal parExecFlag As String = ";") As String
         Dim TMPSql, 建表SQL, 主鍵欄位 As String
-        Dim KK As Integer
+        Dim LineColCount As Integer
 
         建表SQL = " Create Table [dbo].[" & parTableName & "] (" & vbCrLf
-        TMPSql = "" : 主鍵欄位 = "" : KK = 0
+        TMPSql = "" : 主鍵欄位 = "" : LineColCount = 0
 
         For I As Integer = 0 To parDT.Rows.Count - 1
             ' The separator goes before every column but the first, so the list never starts or
@@ -30,8 +30,8 @@ Public Class MSSQLDDL
             'collate
             'null or not null
             'primary key
-            KK = 1 : TMPSql += GetColSqlDDLTxt(parDT.Rows(I))
-            If KK = 3 Then TMPSql += vbCrLf : KK = 0 '換行
+            LineColCount = 1 : TMPSql += GetColSqlDDLTxt(parDT.Rows(I))
+            If LineColCount = 3 Then TMPSql += vbCrLf : LineColCount = 0 '換行
             ' Rows whose PKFlag is "1" join the key in the order they appear in parDT, so row
             ' order sets the key column order.
             If parDT.Rows(I).Item("PKFlag") = "1" Then
@@ -97,7 +97,7 @@ Public Class MSSQLDDL
     ''' <remarks></remarks>
     Private Shared Function GetColSqlDDLTxt(ByVal parRow As DataRow) As String
 
-        Dim CtrTMPSql As String = ""
+        Dim ColSqlTxt As String = ""
         ' The type is matched case-insensitively but written as given, so "VarChar" still gets its
         ' length and collation.
         Select Case LCase(parRow("DataType"))
@@ -106,19 +106,19 @@ Public Class MSSQLDDL
                 ' type; any other DataLength leaves the server's default precision. Appending ""
                 ' turns a DBNull IsIdentityFlag into an empty string, so a missing flag gives no
                 ' IDENTITY. IsNullFlag "1" gives NULL; any other value gives NOT NULL.
-                CtrTMPSql += "[" & parRow("ColName") & "] [" & parRow("DataType") & "] " & IIf(InStr(parRow("DataLength") & "", ",") > 0, "(" & parRow("DataLength") & ") ", "") & IIf(parRow("IsIdentityFlag") & "" = "1", "IDENTITY(1,1)", "") & IIf(parRow("IsNullFlag") = "1", " ", " Not ") & " Null "
+                ColSqlTxt += "[" & parRow("ColName") & "] [" & parRow("DataType") & "] " & IIf(InStr(parRow("DataLength") & "", ",") > 0, "(" & parRow("DataLength") & ") ", "") & IIf(parRow("IsIdentityFlag") & "" = "1", "IDENTITY(1,1)", "") & IIf(parRow("IsNullFlag") = "1", " ", " Not ") & " Null "
             Case "text", "ntext"
-                CtrTMPSql += "[" & parRow("ColName") & "] [" & parRow("DataType") & "] COLLATE Chinese_Taiwan_Stroke_CI_AS " & IIf(parRow("IsNullFlag") = "1", " ", " Not ") & " Null "
+                ColSqlTxt += "[" & parRow("ColName") & "] [" & parRow("DataType") & "] COLLATE Chinese_Taiwan_Stroke_CI_AS " & IIf(parRow("IsNullFlag") = "1", " ", " Not ") & " Null "
             Case "varchar", "nvarchar", "char", "nchar"
                 ' Only these string types and varbinary take a length, read from DataLength; text
                 ' and ntext get the collation without one.
-                CtrTMPSql += "[" & parRow("ColName") & "] [" & parRow("DataType") & "] (" & parRow("DataLength") & ") COLLATE Chinese_Taiwan_Stroke_CI_AS " & IIf(parRow("IsNullFlag") = "1", " ", " Not ") & " Null "
+                ColSqlTxt += "[" & parRow("ColName") & "] [" & parRow("DataType") & "] (" & parRow("DataLength") & ") COLLATE Chinese_Taiwan_Stroke_CI_AS " & IIf(parRow("IsNullFlag") = "1", " ", " Not ") & " Null "
             Case "varbinary"
-                CtrTMPSql += "[" & parRow("ColName") & "] [" & parRow("DataType") & "] (" & parRow("DataLength") & ") " & IIf(parRow("IsNullFlag") = "1", " ", " Not ") & " Null "
+                ColSqlTxt += "[" & parRow("ColName") & "] [" & parRow("DataType") & "] (" & parRow("DataLength") & ") " & IIf(parRow("IsNullFlag") = "1", " ", " Not ") & " Null "
             Case Else
-                CtrTMPSql += "[" & parRow("ColName") & "] [" & parRow("DataType") & "] " & IIf(parRow("IsIdentityFlag") & "" = "1", "IDENTITY(1,1)", "") & IIf(parRow("IsNullFlag") = "1", " ", " Not ") & " Null "
+                ColSqlTxt += "[" & parRow("ColName") & "] [" & parRow("DataType") & "] " & IIf(parRow("IsIdentityFlag") & "" = "1", "IDENTITY(1,1)", "") & IIf(parRow("IsNullFlag") = "1", " ", " Not ") & " Null "
         End Select
-        Return CtrTMPSql
+        Return ColSqlTxt
 
     End Function
 
@@ -173,12 +173,12 @@ Public Class MSSQLDDL
         ' The leading ";" ends any statement placed before this one. REPLACE overwrites an
         ' existing database of the same name. Each MOVE name must match a logical file name stored
         ' in the backup.
-        Dim CreateDBSql As String = "; Restore DataBase " & parDBName & " From Disk='" & parDBBKFilePath & "'" & vbCrLf & _
+        Dim RestoreDBSql As String = "; Restore DataBase " & parDBName & " From Disk='" & parDBBKFilePath & "'" & vbCrLf & _
                                     "  WITH Replace " & vbCrLf & _
                                     "  , Move '" & parLogicalDataName & "' TO '" & MDBPath & "_Data.mdf'" & vbCrLf & _
                                     "  , Move '" & parLogicalLogName & "' TO '" & MDBPath & "_Log.ldf'" & vbCrLf
 
-        Return CreateDBSql
+        Return RestoreDBSql
     End Function
 
     Public Enum AlterColType
