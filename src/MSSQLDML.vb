@@ -310,10 +310,10 @@ Public Class MSSQLDML
                                                  , Optional ByRef parSqlTrans As SqlTransaction = Nothing _
                                                  ) As DataTable
 
-        Dim ColNameTurnToRowDataSql As String = GetRowDataToColNameSqlTxt(parTableName, parNewColHeaderName, parNewValHeaderName _
+        Dim RowDataTurnToColNameSql As String = GetRowDataToColNameSqlTxt(parTableName, parNewColHeaderName, parNewValHeaderName _
                                                   , parSelectTxt, parWhereTxt, parOrderTxt, parSqlCn, parSqlTrans)
         '获取转换后的数据
-        Return MyDBTools.DBSQLTool.GetDBTable(ColNameTurnToRowDataSql, Nothing, parSqlCn, parSqlTrans)
+        Return MyDBTools.DBSQLTool.GetDBTable(RowDataTurnToColNameSql, Nothing, parSqlCn, parSqlTrans)
     End Function
 
 
@@ -351,17 +351,17 @@ Public Class MSSQLDML
         Dim NoLookUpCol As String = ""
 
         If ColTmpDT.Rows.Count > 0 Then
-            Dim IsNoLoop As Boolean = False
+            Dim IsKeptCol As Boolean = False
             For Each TRow As DataRow In ColTmpDT.Rows
 
-                IsNoLoop = True
+                IsKeptCol = True
                 For i As Integer = 0 To UBound(parConvertColToRowData)
                     If parConvertColToRowData(i).Contains(CStr(TRow("ColName"))) Then
-                        IsNoLoop = False
+                        IsKeptCol = False
                         Exit For
                     End If
                 Next
-                If IsNoLoop Then
+                If IsKeptCol Then
                     If NewSelCol <> Nothing Then NewSelCol += ", "
                     NewSelCol &= TRow("ColName")
                     If NoLookUpCol <> Nothing Then NoLookUpCol += ", "
@@ -441,17 +441,17 @@ Public Class MSSQLDML
         Dim NoLookUpCol As String = ""
 
         If ColTmpDT.Rows.Count > 0 Then
-            Dim IsNoLoop As Boolean = False
+            Dim IsKeptCol As Boolean = False
             For Each TRow As DataRow In ColTmpDT.Rows
 
-                IsNoLoop = True
+                IsKeptCol = True
                 For i As Integer = 0 To UBound(parConvertColToRowData)
                     If parConvertColToRowData(i).Contains(CStr(TRow("ColName"))) Then
-                        IsNoLoop = False
+                        IsKeptCol = False
                         Exit For
                     End If
                 Next
-                If IsNoLoop Then
+                If IsKeptCol Then
                     If NewSelCol <> Nothing Then NewSelCol += ", "
                     NewSelCol &= TRow("ColName")
                     If NoLookUpCol <> Nothing Then NoLookUpCol += ", "
@@ -744,15 +744,15 @@ Public Class MSSQLDML
     End Function
 
     Public Shared Function ClearDBLogBySql2008(ByVal parDBName As String) As String
-        Dim SqlBulidStr As New System.Text.StringBuilder
-        With SqlBulidStr
+        Dim SqlBuildStr As New System.Text.StringBuilder
+        With SqlBuildStr
             .Append(" USE " & parDBName & "; " & vbCrLf)
             .Append("--必須先將復原模式改為「簡單」才能清除，完成之後再將模式改回「完整」。" & vbCrLf)
             .Append(" ALTER DATABASE " & parDBName & " SET RECOVERY SIMPLE with no_wait ; " & vbCrLf)
             .Append(" dbcc shrinkdatabase(" & parDBName & ") ;" + vbCrLf)
             .Append(" ALTER DATABASE " & parDBName & " SET RECOVERY FULL with no_wait ;" + vbCrLf)
         End With
-        Return SqlBulidStr.ToString
+        Return SqlBuildStr.ToString
     End Function
 
     Public Shared Function ClearDBLogBySql2008R2(ByVal parDBName As String) As String
@@ -827,8 +827,8 @@ Public Class MSSQLDML
     Public Shared Function GetMultipleRowsToStringSql(ByVal parFiledName As String _
                                                       , ByVal parTableName As String _
                                                       , ByVal parWhereTxt As String) As String
-        Dim SqlBulidStr As New System.Text.StringBuilder
-        With SqlBulidStr
+        Dim SqlBuildStr As New System.Text.StringBuilder
+        With SqlBuildStr
             .Append("DECLARE @result varchar(3000)" & vbCrLf)
             .Append("SELECT    @result = coalesce(@result + ', ', '') +  '['+ IsNull([" & parFiledName & "], 'N/A') +']' " & vbCrLf)
             .Append("   From ( " & vbCrLf)
@@ -837,7 +837,7 @@ Public Class MSSQLDML
             .Append("               Where 1=1 " & parWhereTxt & vbCrLf)
             .Append("         ) DS " & vbCrLf)
         End With
-        Return SqlBulidStr.ToString
+        Return SqlBuildStr.ToString
     End Function
 
 #End Region
