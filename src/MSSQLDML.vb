@@ -237,8 +237,8 @@ Public Class MSSQLDML
         '排除字段
         Dim NoLookUpCol As String = ""
 
-        parNewColHeaderName = parNewColHeaderName.ToString.Replace("[", "").Replace("]", "")
-        parNewValHeaderName = parNewValHeaderName.ToString.Replace("[", "").Replace("]", "")
+        parNewColHeaderName = parNewColHeaderName.Replace("[", "").Replace("]", "")
+        parNewValHeaderName = parNewValHeaderName.Replace("[", "").Replace("]", "")
         'Get All New Col Name
         If TColHDT.Rows.Count > 0 Then
             For Each TRow As DataRow In TColHDT.Rows
@@ -521,8 +521,8 @@ Public Class MSSQLDML
         '排除字段
         Dim NoLookUpCol As String = ""
 
-        parNewColHeaderName = parNewColHeaderName.ToString.Replace("[", "").Replace("]", "")
-        parNewValHeaderName = parNewValHeaderName.ToString.Replace("[", "").Replace("]", "")
+        parNewColHeaderName = parNewColHeaderName.Replace("[", "").Replace("]", "")
+        parNewValHeaderName = parNewValHeaderName.Replace("[", "").Replace("]", "")
         'Get All New Col Name
         If TColHDT.Rows.Count > 0 Then
             For Each TRow As DataRow In TColHDT.Rows
@@ -599,8 +599,8 @@ Public Class MSSQLDML
         '排除字段
         Dim NoLookUpCol As String = ""
 
-        parNewColHeaderName = parNewColHeaderName.ToString.Replace("[", "").Replace("]", "")
-        parNewValHeaderName = parNewValHeaderName.ToString.Replace("[", "").Replace("]", "")
+        parNewColHeaderName = parNewColHeaderName.Replace("[", "").Replace("]", "")
+        parNewValHeaderName = parNewValHeaderName.Replace("[", "").Replace("]", "")
         'Get All New Col Name
         If TColHDT.Rows.Count > 0 Then
             For Each TRow As DataRow In TColHDT.Rows
@@ -676,8 +676,8 @@ Public Class MSSQLDML
         '排除字段
         Dim NoLookUpCol As String = ""
 
-        parNewColHeaderName = parNewColHeaderName.ToString.Replace("[", "").Replace("]", "")
-        parNewValHeaderName = parNewValHeaderName.ToString.Replace("[", "").Replace("]", "")
+        parNewColHeaderName = parNewColHeaderName.Replace("[", "").Replace("]", "")
+        parNewValHeaderName = parNewValHeaderName.Replace("[", "").Replace("]", "")
         'Get All New Col Name
         If TColHDT.Rows.Count > 0 Then
             For Each TRow As DataRow In TColHDT.Rows

@@ -194,13 +194,12 @@ Public Class MSSQLFun
 
     Public Shared Function GetMSSQLVersion(Optional ByRef parSqlCn As SqlConnection = Nothing, Optional ByRef parSqlTrans As SqlTransaction = Nothing) As MSSqlVersion
         Dim dtVer As DataTable
-        Dim strVer As String = "0"
+        Dim ver As Double = 0
         dtVer = GetSQLServerInforDT(Nothing, 0, parSqlCn, parSqlTrans)
         ' Val stops at the second dot, so a ProductVersion of "10.50.1600.1" reads as 10.5 and
         ' "9.00.5000.00" reads as 9. No row, or a NULL version (DBNull & "" gives ""), leaves the
         ' value at 0.
-        If dtVer.Rows.Count > 0 Then strVer = Val(dtVer.Rows(0)("ProductVersion") & "")
-        Dim ver As Double = Val(strVer & "")
+        If dtVer.Rows.Count > 0 Then ver = Val(dtVer.Rows(0)("ProductVersion") & "")
         ' The checks run from the highest version down. Any version of 10.5 or above, including
         ' later majors such as 11, maps to SQL2008R2, and anything below 8 is UnKnown.
         If ver >= 10.5 Then
@@ -301,7 +300,7 @@ Public Class MSSQLFun
         ' followed by "(50)" when a length of 50 is given.
         strSQL = " Alter Table [" & Replace(parTableName, "]", "]]") & "] Add [" & Replace(parColName, "]", "]]") & "]" & parColDataType.ToString()
         ' A length of zero or below adds no suffix.
-        strLen = CStr(IIf(parDataLength > 0, "(" & parDataLength & ")", ""))
+        strLen = IIf(parDataLength > 0, "(" & parDataLength & ")", "")
         Try
             GetDBExec(strSQL & strLen, Nothing, parSqlCn)
         Catch sqlEx As SqlException
@@ -316,7 +315,7 @@ Public Class MSSQLFun
     Public Shared Sub AlterTableColumn(ByVal parTableName As String, ByVal parColName As String, ByVal parColDataType As System.Data.SqlDbType, Optional ByVal parDataLength As Integer = 0, Optional ByVal parSqlCn As SqlConnection = Nothing)
         Dim strLen As String, strSQL As String
         strSQL = " Alter Table [" & Replace(parTableName, "]", "]]") & "] Alter Column [" & Replace(parColName, "]", "]]") & "]" & parColDataType.ToString()
-        strLen = CStr(IIf(parDataLength > 0, "(" & parDataLength & ")", ""))
+        strLen = IIf(parDataLength > 0, "(" & parDataLength & ")", "")
         Try
             GetDBExec(strSQL & strLen, Nothing, parSqlCn)
         Catch sqlEx As SqlException
